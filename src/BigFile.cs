@@ -18,7 +18,7 @@ public class BigFile
     public static string gameplayExt = "xxg";
     public static string fileAutoGenStr = "This file is a placeholder for the BigFile compilation and is auto-generated. Any changes here will be overwritten.";
     public static string endOfTableString = "EndOfTable";
-    public static string fname = "\\bigFileTemp.txt";
+    public static string fname = Path.DirectorySeparatorChar + "bigFileTemp.txt";
 
     public string nodeStartName;
     public ByteArray byteArray = null;
@@ -117,7 +117,7 @@ public class BigFile
         RecursiveRecordFileData(bw, filePathStart, filePathStart, FileMan.folderNameStatic);
     }
     /// <summary>
-    /// fname begins with a backslash, so filePathStart should not end with a separator.
+    /// fname begins with a separator, so filePathStart should not end with a separator.
     /// </summary>
     public static void RecordAllFiles( string filePathStart, bool calledFromCP )
     {

@@ -18,7 +18,7 @@ public class ByteCounter
 
     public static string countBytePrefix = "bytes:";
 
-    public static string fname = "\\ByteCountFileNames.txt";
+    public static string fname = Path.DirectorySeparatorChar + "ByteCountFileNames.txt";
 
     public static void CountBytes(string fnamePath)
     {

@@ -144,7 +144,7 @@ public class LowGame : Game
         // climbing four directories from the editor's working folder.
         if (startedFromLevEditor)
         {
-            contentMan.RootDirectory = @"..\..\..\..\" + mainGameName + "\\bin\\x86\\Debug\\Content";
+            contentMan.RootDirectory = Path.Combine("..", "..", "..", "..", mainGameName, "bin", "x86", "Debug", "Content");
         }
         else
         {
@@ -153,7 +153,7 @@ public class LowGame : Game
     }
     public TBox currentFileName;
 
-    public static string errorFilePathName = @"..\..\..\SSDD_game_errors.doc";
+    public static string errorFilePathName = Path.Combine("..", "..", "..", "SSDD_game_errors.doc");
 
     /// <summary>
     /// Appends a timestamp line and then the error text. If the folder of errorFilePathName does

@@ -512,7 +512,7 @@ public class Quad : AnimNode
                 for (int i = 0; i < (int)VERT_ORDER.MAX; i++)
                 {
                     vertPos[i] = new Vector2(0, 0);
-                    vertOffset[i] = new JointSpaceInfo(null);
+                    vertOffset[i] = new JointSpaceInfo((Joint)null);
                     vertOffset[i].scale = new Vector2(1, 1);
                 }
 
@@ -596,7 +596,7 @@ public class Quad : AnimNode
 
                 // The camera offset passes through AnimNode.DepthMod before it is added, so the
                 // shift applied here can differ from camInfo.Pos.
-                ofsPos = AnimNode.DepthMod(ofsPos);
+                ofsPos = AnimNode.DepthMod(ofsPos, staticDepth, staticDepthY);
 
             for (int i = 0; i < (int)VERT_ORDER.MAX; i++)
             {

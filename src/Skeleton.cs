@@ -317,7 +317,7 @@ public class Skeleton : AnimNode
     public Joint GetJoint(int findId)
     {
         AnimNode outJoint = null;
-        AnimNode.RecursiveFindNodeById(JointStart, findId, out outJoint);
+        AnimNode.RecursiveFindNodeById(JointStart, findId, ref outJoint);
         // Asserts when the id is not found. Without asserts, the result is null.
         ASSERT(outJoint != null, assertBadJointId);
         return (Joint)outJoint;
@@ -328,7 +328,7 @@ public class Skeleton : AnimNode
         AnimNode joint = null;
         // The starting distance is large so that any joint is closer.
         float closestPos = 999999.0f;
-        AnimNode.RecursiveFindClosestById(JointStart, testPos, ref closestPos, out joint);
+        AnimNode.RecursiveFindClosestById(JointStart, testPos, ref closestPos, ref joint);
         return (Joint)joint;
     }
 
@@ -923,10 +923,10 @@ public class Skeleton : AnimNode
                 int readJointId = -1;
                 // If the header fails, nothing is read and the loop tries again from the same
                 // index. Progress depends on LoadHeader moving the index forward.
-                if(AnimChannelList.LoadHeader(sr, version, contentMan, out readJointId))
+                if(AnimChannelList.LoadHeader(sr, version, contentMan, ref readJointId))
                 {
                     AnimNode findJoint = null;
-                    AnimNode.RecursiveFindNodeById(JointStart, readJointId, out findJoint); // joint id stored in channel list
+                    AnimNode.RecursiveFindNodeById(JointStart, readJointId, ref findJoint); // joint id stored in channel list
                     if (findJoint != null)
                     {
                         Joint foundJoint = ((Joint)findJoint);

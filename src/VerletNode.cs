@@ -126,7 +126,7 @@ public class VerletNode : AnimNode
         for (int i = 0; i < pointMax; ++i)
         {
             tempJoint.SetVerletChain(null,-1);
-            tempJoint = tempJoint.StartChild;
+            tempJoint = (Joint)tempJoint.StartChild;
         }
         startJointAnchor = null;
         endJointAnchor = null;
@@ -150,7 +150,7 @@ public class VerletNode : AnimNode
             {
                 ddraw.DrawArc(tempJoint.DrawPos, angleLimitSign[i] * angleLimitMin[i] + tempJoint.drawInfo.angle - Math.PI / 2, angleLimitSign[i] * angleLimitMax[i] + tempJoint.drawInfo.angle - Math.PI / 2, arcDrawRadius,arcDrawColor);
             }
-            tempJoint = tempJoint.StartChild;
+            tempJoint = (Joint)tempJoint.StartChild;
         }
 
         if (startJointHeading != null)
@@ -210,7 +210,7 @@ public class VerletNode : AnimNode
         for (int i = 0; i < pointMax; ++i)
         {
             tempJoint.useAnimData = animUpdate;
-            tempJoint = tempJoint.StartChild;
+            tempJoint = (Joint)tempJoint.StartChild;
         }
     }
 
@@ -487,7 +487,7 @@ public class VerletNode : AnimNode
                 Unbind();
                 return true;
             }
-            tempJoint = tempJoint.StartChild;
+            tempJoint = (Joint)tempJoint.StartChild;
             ++i;
         }
         return false;
@@ -511,7 +511,7 @@ public class VerletNode : AnimNode
         // tempPointMax counts only the steps that reached a real child.
         while (tempPointMax < pointMax && tempJoint != BindJointTwo && tempJoint != null)
         {
-            tempJoint = tempJoint.StartChild;
+            tempJoint = (Joint)tempJoint.StartChild;
             if (tempJoint != null)
             {
                 ++tempPointMax;
@@ -542,7 +542,7 @@ public class VerletNode : AnimNode
                 oldPointList[i] = pointList[i];
                 tempJoint.SetVerletChain(this, i);
                 Joint oldJoint = tempJoint;
-                tempJoint = tempJoint.StartChild;
+                tempJoint = (Joint)tempJoint.StartChild;
                 if (tempJoint != null)
                 {
                     Vector2 difVec = tempJoint.DrawPos -  oldJoint.DrawPos;
@@ -571,7 +571,7 @@ public class VerletNode : AnimNode
             Vector2 tempScale = tempJoint.DrawScale;
             float gridScale = 0.5f * (Math.Abs(tempScale.X) + Math.Abs(tempScale.Y));
             totalLength += segmentLength[i] * gridScale * chainScale;
-            tempJoint = tempJoint.StartChild;
+            tempJoint = (Joint)tempJoint.StartChild;
         }
         return totalLength;
     }
@@ -755,7 +755,7 @@ public class VerletNode : AnimNode
             Joint tempJoint = BindJoint;
             for (int i = 0; i < pointMax; ++i)
             {
-                Joint tempSearchJoint = tempJoint.StartChild;
+                Joint tempSearchJoint = (Joint)tempJoint.StartChild;
 
                 float totalLength = 0f;
                 for (int k = 1; k < pointLookForward + 1; ++k)
@@ -794,11 +794,11 @@ public class VerletNode : AnimNode
                             pointList[index1] += difVec * 0.5f * Difference;
                         }
 
-                        tempSearchJoint = tempSearchJoint.StartChild;
+                        tempSearchJoint = (Joint)tempSearchJoint.StartChild;
                     }
                 }
 
-                tempJoint = tempJoint.StartChild;
+                tempJoint = (Joint)tempJoint.StartChild;
             }
         }
     }
@@ -824,7 +824,7 @@ public class VerletNode : AnimNode
                     {
                         allMinLimitsHit = true;
                     }
-                    tempJoint = tempJoint.StartChild;
+                    tempJoint = (Joint)tempJoint.StartChild;
                 }
             }
             else
@@ -837,7 +837,7 @@ public class VerletNode : AnimNode
                     {
                         allMinLimitsHit = true;
                     }
-                    tempJoint = tempJoint.StartChild;
+                    tempJoint = (Joint)tempJoint.StartChild;
                 }
             }
             if (endJointAnchor == null)
@@ -1184,7 +1184,7 @@ public class VerletNode : AnimNode
                 tempJoint.ExplicitSetDrawPos(pointList[i]);
             }
 
-            tempJoint = tempJoint.StartChild;
+            tempJoint = (Joint)tempJoint.StartChild;
         }
 
         startOldPos = startJointAnchor.DrawPos;
@@ -1319,7 +1319,7 @@ public class VerletNode : AnimNode
                 oldPointList[i] = tempnode.oldPointList[i];
                 tempJoint.SetVerletChain(this, i);
                 Joint oldJoint = tempJoint;
-                tempJoint = tempJoint.StartChild;
+                tempJoint = (Joint)tempJoint.StartChild;
                 if (tempJoint != null)
                 {
                     angleOffset[i] = tempnode.angleOffset[i];

@@ -58,13 +58,13 @@ namespace Low
         /// This already starts and ends with a separator, so the audio path is the root plus this
         /// folder with no separator added in between.
         /// </summary>
-        public static string AudioFolder = "\\audio\\";
-        public static string AudioFolderNoContentMan = "\\audio\\Win\\";
+        public static string AudioFolder = Path.DirectorySeparatorChar + "audio" + Path.DirectorySeparatorChar;
+        public static string AudioFolderNoContentMan = AudioFolder + "Win" + Path.DirectorySeparatorChar;
 
         public BigFile bigFileTextures = null;
         public int textureMax = 200;
         public Texture2D[] textures = null;
-        public static string hashStr = "\\";
+        public static string hashStr = Path.DirectorySeparatorChar.ToString();
         public static string dotStr = ".";
 
         protected static string loadTextureStr = "Load Texture: ";

@@ -49,7 +49,7 @@ Public Class Form7
     Private Sub Form7_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
 
-        PictureBox2.Image = System.Drawing.Image.FromFile(Application.StartupPath & "\logo.jpg")
+        PictureBox2.Image = System.Drawing.Image.FromFile(System.IO.Path.Combine(Application.StartupPath, "logo.jpg"))
 
         ' At load dirtargetTimer is still Nothing, so these checks look for the report files
         ' relative to the current directory.
