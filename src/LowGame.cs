@@ -88,6 +88,9 @@ public class LowGame : Game
         {
             staticGame = this;
         }
+        graphics = new GraphicsDeviceManager(this);
+        pressedKeys = new Keys[0];
+        gameMouse = new GameMouse();
 
         fonts = new BitmapFont[fontMax];
         currentFontMax = 0;
@@ -176,8 +179,33 @@ public class LowGame : Game
         spriteBatch.Begin(SpriteSortMode.Deferred, BlendState.NonPremultiplied);
     }
 
+    /// <summary>
+    /// Makes what the engine draws with: the sprite batch, the font content root, the plain square
+    /// and the debug lines, and the matrices handed to quads.
+    /// </summary>
+    protected override void LoadContent()
+    {
+        base.LoadContent();
+        spriteBatch = new SpriteBatch(GraphicsDevice);
+        fontContentMan = new ContentManager(Services, contentBaseFolder);
+        Viewport viewport = GraphicsDevice.Viewport;
+        worldMatrix = Matrix.Identity;
+        viewMatrix = Matrix.CreateLookAt(new Vector3(0, 0, viewZ), Vector3.Zero, Vector3.Up);
+        projectionMatrix = Matrix.CreateOrthographic(viewport.Width, viewport.Height, 1, 2 * viewZ);
+        colorSquare = new BEffect();
+        colorSquare.InitGraphics(graphics, Content, null, worldMatrix, viewMatrix, projectionMatrix);
+        debugDraw = new DebugDraw(this);
+        graphicsContentLoaded = true;
+    }
+
     protected override void Update(GameTime gameTime)
     {
+        // A new frame: key and mouse snapshots move on, and cached rectangle corners go stale.
+        oldPressedKeys = pressedKeys;
+        pressedKeys = Keyboard.GetState().GetPressedKeys();
+        gameMouse.Update();
+        CollRectFrameInfo.currentFrame++;
+
         base.Update(gameTime);
 
         // Milliseconds is only the 0..999 component of the total time, not the total elapsed

@@ -49,7 +49,7 @@ Public Class Form7
     Private Sub Form7_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
 
-        PictureBox2.Image = System.Drawing.Image.FromFile(System.IO.Path.Combine(Application.StartupPath, "logo.jpg"))
+        PictureBox2.Image = System.Drawing.Image.FromFile(System.IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "logo.jpg"))
 
         ' At load dirtargetTimer is still Nothing, so these checks look for the report files
         ' relative to the current directory.
@@ -177,12 +177,12 @@ Public Class Form7
 
 
             Sample1xx0 = Replace(Sample1xx0, vbTab, " ")
+            Sample1xx0 = Replace(Sample1xx0, vbCrLf, " ")  '将回行换成一个空格
             ' Runs of three spaces are cut here; MyTrim later collapses whatever runs remain.
             Sample1xx0 = Replace(Sample1xx0, "   ", " ")
             Sample1xx0 = Replace(Sample1xx0, ",", " ") '将逗号替换成空格
             Sample1xx0 = MyTrim(Sample1xx0) '去除开头和结尾的空格
             Sample1xx0 = Replace(Sample1xx0, " ", ",") '将空格替换成逗号
-            Sample1xx0 = Replace(Sample1xx0, vbCrLf, " ")  '将回行换成一个空格
             ' Worked example: "0, 32, 56.2" becomes "0  32  56.2", then MyTrim gives "0 32 56.2",
             ' then "0,32,56.2", and finally "{0,32,56.2}".
             xx0 = "{" & Sample1xx0 & "}"
@@ -195,11 +195,11 @@ Public Class Form7
 
 
             Sample1xx0 = Replace(Sample1xx0, vbTab, " ")
+            Sample1xx0 = Replace(Sample1xx0, vbCrLf, " ")  '将回行换成一个空格
             Sample1xx0 = Replace(Sample1xx0, "   ", " ")
             Sample1xx0 = Replace(Sample1xx0, ",", " ") '将逗号替换成空格
             Sample1xx0 = MyTrim(Sample1xx0) '去除开头和结尾的空格
             Sample1xx0 = Replace(Sample1xx0, " ", ",") '将空格替换成逗号
-            Sample1xx0 = Replace(Sample1xx0, vbCrLf, " ")  '将回行换成一个空格
             BR0 = "{" & Sample1xx0 & "}"
         End If
 
@@ -211,11 +211,11 @@ Public Class Form7
 
 
             Sample1xx0 = Replace(Sample1xx0, vbTab, " ")
+            Sample1xx0 = Replace(Sample1xx0, vbCrLf, " ")  '将回行换成一个空格
             Sample1xx0 = Replace(Sample1xx0, "   ", " ")
             Sample1xx0 = Replace(Sample1xx0, ",", " ") '将逗号替换成空格
             Sample1xx0 = MyTrim(Sample1xx0) '去除开头和结尾的空格
             Sample1xx0 = Replace(Sample1xx0, " ", ",") '将空格替换成逗号
-            Sample1xx0 = Replace(Sample1xx0, vbCrLf, " ")  '将回行换成一个空格
             TotalsamplesMeanT0 = "{" & Sample1xx0 & "}"
         End If
         If Len(GeneralWorkingDir) = 0 Then

@@ -25,7 +25,6 @@ public static class GameHost
         });
         thread.IsBackground = true;
         thread.Start();
-        Run(g => { });
     }
 
     /// <summary>
