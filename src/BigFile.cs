@@ -109,7 +109,7 @@ public class BigFile
 
         // The reader stops parsing the table when it meets this exact string.
         AnimNode.AddTextLine(bw, endOfTableString);
-        int fileByteTotal = fileByteCount + fileByteStart;
+        int fileByteTotal = fileByteStart;
         AnimNode.AddTextLine(bw, (fileByteTotal).ToString());
 
         // Data must be written in the same traversal and file order as the table, or the recorded

@@ -86,16 +86,20 @@ public class CollGroup : AnimNode
         }
         else
         {
-            // When reached through StartChild, the new node is attached to the node copied just
-            // before it, so the child link of the source is kept.
+            // When reached through StartChild, the new node becomes a child of the node copied
+            // just before it; when reached through Next, it follows that node.
             if (parentStartChild)
             {
                 if (oldCollNode != null)
                 {
                     addTo = oldCollNode;
                 }
+                addTo.SetChildDirect(newCollNode);
             }
-            addTo.SetChildDirect(newCollNode);
+            else
+            {
+                oldCollNode.SetNextDirect(newCollNode);
+            }
         }
 
         // Next is followed before StartChild, with the new node passed on as the previous node for

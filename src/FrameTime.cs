@@ -217,13 +217,13 @@ public class FrameTime
 
     /// <summary>
     /// In step mode with no steps left, milliseconds is 0, so every GetStep returns 0 and
-    /// totalSeconds holds still. Only the whole-millisecond component of elapsed time is used.
+    /// totalSeconds holds still.
     /// </summary>
     public void Update(GameTime gameTime)
     {
             if (!stepMode || stepsRemaining > 0)
             {
-                milliseconds = gameTime.ElapsedGameTime.Milliseconds;
+                milliseconds = (float)gameTime.ElapsedGameTime.TotalMilliseconds;
                 if (milliseconds > stepCap)
                 {
                     milliseconds = stepCap;

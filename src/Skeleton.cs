@@ -327,7 +327,7 @@ public class Skeleton : AnimNode
     {
         AnimNode joint = null;
         // The starting distance is large so that any joint is closer.
-        float closestPos = 999999.0f;
+        float closestPos = float.MaxValue;
         AnimNode.RecursiveFindClosestById(JointStart, testPos, ref closestPos, ref joint);
         return (Joint)joint;
     }

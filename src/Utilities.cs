@@ -193,14 +193,16 @@ public static class CollHelp
         // overwrites it.
         float t = 2; //somewhere far away off the line
         bool retValue = false;
+        Vector2 point = Vector2.Zero;
 
-        if (LineLineHitInternal(ref collHit.pos, ref t, pt1, pt2, pt3, pt4))
+        if (LineLineHitInternal(ref point, ref t, pt1, pt2, pt3, pt4))
         {
             if (t <= collHit.t)
             {
                 retValue = true;
                 collHit.hit = true;
                 collHit.t = t;
+                collHit.pos = point;
                 collHit.normal = LineNormal(pt1, pt2, pt3, pt4);
             }
         }
@@ -671,6 +673,9 @@ public static class CollHelp
     /// </summary>
     public static bool RectRectHit(Vector2 pos, Vector2 halfSize, Vector2 otherPos, Vector2 otherHalfSize, bool fullInfo, CollHit collHit)
     {
+        // Mirrored joints give negative half sizes.
+        halfSize = new Vector2(Math.Abs(halfSize.X), Math.Abs(halfSize.Y));
+        otherHalfSize = new Vector2(Math.Abs(otherHalfSize.X), Math.Abs(otherHalfSize.Y));
         Vector2 otherMin = new Vector2(-otherHalfSize.X + otherPos.X, -otherHalfSize.Y + otherPos.Y);
         Vector2 thisMin = new Vector2(-halfSize.X + pos.X, -halfSize.Y + pos.Y);
         Vector2 otherMax = new Vector2(otherHalfSize.X + otherPos.X, otherHalfSize.Y + otherPos.Y);
@@ -724,7 +729,7 @@ public static class CollHelp
             {
                 if (collOther)
                 {
-                    if (halfSize.LengthSquared() < otherRad)
+                    if (halfSize.LengthSquared() < otherRad * otherRad)
                     {
                         collHit.allInside = true;
                     }

@@ -58,7 +58,7 @@ namespace Low
 
         public AnimNode.NodeType nodeType;
 
-        protected CollRectFrameInfo rectFrameInfo = null;
+        protected CollRectFrameInfo rectFrameInfo = new CollRectFrameInfo();
 
         public CollRectFrameInfo RectFrameInfo { get { return this.rectFrameInfo; } }
 
@@ -154,8 +154,7 @@ namespace Low
             this.hitFlags = realNode.hitFlags;
             this.hitMaterial = realNode.hitMaterial;
             this.style = realNode.style;
-            // Only rectangles get a rectFrameInfo; it is passed to the rectangle tests and stays
-            // null for other styles.
+            // Rectangles get a fresh rectFrameInfo; it is passed to the rectangle tests.
             if (style == CollNode.Style.RECTANGLE)
             {
                 rectFrameInfo = new CollRectFrameInfo();

@@ -210,12 +210,14 @@ namespace SpriteSystem
                     {
                         Joint pJoint = (Joint)parent;              
  
+                        // The inverse of AddInfoNew, which rotates and then scales: divide by
+                        // the scale first, then rotate back.
                         Vector2 translationDiff = this.Pos - pJoint.drawInfo.pos;
-                        this.Pos = MathHelp.RotateVector(translationDiff, -pJoint.drawInfo.angle);
                         if (pJoint.drawInfo.scale != Vector2.Zero)
                         {
-                            this.Pos = this.Pos / pJoint.drawInfo.scale;
+                            translationDiff = translationDiff / pJoint.drawInfo.scale;
                         }
+                        this.Pos = MathHelp.RotateVector(translationDiff, -pJoint.drawInfo.angle);
 
                         this.Angle = 0;
 

@@ -136,6 +136,31 @@ public class SpriteTests
             px = DrawScene.Render(game, () => mesh.Draw(game.graphics, game.camInfo));
             Console.WriteLine("cam " + DrawScene.Lit(game, px, c => c.R > 128));
             game.camInfo.Pos = Vector2.Zero;
+            mesh.GatherExtents(game.graphics);
+            Console.WriteLine("extents " + mesh.Extents.min + " " + mesh.Extents.max + " r " + mesh.VertExtentRadius);
+            Quad q2 = mesh.AddQuad(new Vector2(-100, -50), game.graphics, "red", red, null, game.fileMan, game.worldMatrix, game.viewMatrix, game.projectionMatrix);
+            q2.Bind(j0, j1);
+            scene.Pose();
+            mesh.GatherExtents(game.graphics);
+            Console.WriteLine("extents2 " + mesh.Extents.min + " " + mesh.Extents.max + " r " + mesh.VertExtentRadius);
+            px = DrawScene.Render(game, () => mesh.Draw(game.graphics, game.camInfo));
+            Console.WriteLine("two " + DrawScene.Lit(game, px, c => c.R > 128));
+            string file = Path.Combine(scene.root, "mesh.art");
+            using (FileStream fs = File.Create(file)) mesh.Save(fs, scene.fileVersion);
+            Console.WriteLine(File.ReadAllText(file).Replace("\n", "|"));
+            Mesh m2 = new Mesh("m2");
+            scene.Child = m2;
+            ByteArray ba = game.GetDrawNodeByteArray();
+            ByteCounter.ReadByteArray(ba, new BinaryReader(File.OpenRead(file)), file);
+            try { m2.Load(ba, scene.fileVersion, null, null); } catch (Exception e) { Console.WriteLine("LOAD FAIL " + e); }
+            px = DrawScene.Render(game, () => m2.Draw(game.graphics, game.camInfo));
+            Console.WriteLine("loaded " + DrawScene.Lit(game, px, c => c.R > 128));
+            Mesh m3 = new Mesh("m3");
+            scene.Child = m3;
+            try { m3.Copy(mesh, game.graphics, null, game.fileMan, game.worldMatrix, game.viewMatrix, game.projectionMatrix); } catch (Exception e) { Console.WriteLine("COPY FAIL " + e); }
+            Console.WriteLine("copy start " + m3.QuadStart + " next " + m3.QuadStart?.Next + " child " + m3.QuadStart?.StartChild);
+            px = DrawScene.Render(game, () => m3.Draw(game.graphics, game.camInfo));
+            Console.WriteLine("copied " + DrawScene.Lit(game, px, c => c.R > 128));
         });
     }
 }
