@@ -223,7 +223,8 @@ public class AnimChannel
     }
     /// <summary>
     /// Recomputes tangents for keys at frame 1 or later. This covers the key at changedFrame, keys
-    /// whose next key is at changedFrame, and keys never updated before.
+    /// whose next or previous key (wrapping at the ends) is at changedFrame, and keys never updated
+    /// before.
     /// </summary>
     public void CalcTangents(int changedFrame)
     {
@@ -247,7 +248,8 @@ public class AnimChannel
                 }
 
                 if (checkNode.FrameNum == changedFrame || checkNode.tangentsUpdatted == false
-                    || (nexNode2 != null && nexNode2.FrameNum == changedFrame))
+                    || (nexNode2 != null && nexNode2.FrameNum == changedFrame)
+                    || (checkNode.Prev ?? nodeTail).FrameNum == changedFrame)
                 {
                     // All 10 value types are levelled; the same count is used in Save and Load.
                     for (int i = 0; i < 10; i++)
@@ -484,8 +486,7 @@ public class AnimChannel
                 checkNode.Delete();
                 checkNode = nodeHead;
             }
-
-            if (checkNode != null)
+            else
             {
                 checkNode = checkNode.Next;
             }

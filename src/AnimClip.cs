@@ -85,6 +85,11 @@ public class AnimClip
             if (matchInOriginal != null)
             {
                 newList.ChannelHead = matchInOriginal.ChannelHead;
+                if (newList.ChannelHead != null)
+                {
+                    // The channel now belongs to this clip, so it loops by this clip's settings.
+                    newList.ChannelHead.ParentList = newList;
+                }
             }
         }
 

@@ -181,11 +181,11 @@ public class CollOneJoint : CollNode
         {
             if (style == Style.CIRCLE)
             {
-                // Circle pick distance, compared in world units by dividing the summed radii by
-                // zoom.
+                // Circle pick distance, compared in world units: the mouse's half size in pixels
+                // is divided by zoom.
                 Vector2 diff = Pos - Editor.MouseScreenPos();
                 float len = diff.Length();
-                if (len < (HalfSizeX + gameMouse.halfSize.X) / camInfo.Zoom)
+                if (len < HalfSizeX + gameMouse.halfSize.X / camInfo.Zoom)
                     return true;
                 else
                     return false;
@@ -195,7 +195,7 @@ public class CollOneJoint : CollNode
                 Vector2 halfSize = new Vector2(System.Math.Abs(HalfSizeX), System.Math.Abs(HalfSizeY));
                 CollHit ch = new CollHit();
                 return CollHelp.RectRectHit(
-                    (Pos + camInfo.Pos) * camInfo.Zoom, 
+                    Pos * camInfo.Zoom, 
                     halfSize * camInfo.Zoom, Angle,
                     Editor.MouseScreenPos() * camInfo.Zoom, gameMouse.halfSize, 0, false, ch, 0);
             }

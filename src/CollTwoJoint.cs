@@ -386,9 +386,9 @@ public class CollTwoJoint : CollNode
             {
                 Vector2 diff = Pos - Editor.MouseScreenPos();
                 float len = diff.Length();
-                // Circle hit test in world units: both the shape and the mouse radii are divided
-                // by zoom.
-                if (len < (HalfSizeX + gameMouse.halfSize.X) / camInfo.Zoom)
+                // Circle hit test in world units: the mouse's half size in pixels is divided by
+                // zoom.
+                if (len < HalfSizeX + gameMouse.halfSize.X / camInfo.Zoom)
                     return true;
                 else
                     return false;
@@ -400,7 +400,7 @@ public class CollTwoJoint : CollNode
                 // The rectangle test runs in zoomed screen space; the mouse half size is passed
                 // unzoomed because it is already in screen pixels.
                 return CollHelp.RectRectHit(
-                    (Pos + camInfo.Pos) * camInfo.Zoom, 
+                    Pos * camInfo.Zoom, 
                     halfSize * camInfo.Zoom, Angle,
                     Editor.MouseScreenPos() * camInfo.Zoom, gameMouse.halfSize, 0, false, ch, 0);
             }

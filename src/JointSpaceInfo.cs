@@ -493,7 +493,6 @@ public class JointSpaceInfo
         AnimNode.ReadFloat(sr);
         AnimNode.ReadFloat(sr);
         AnimNode.ReadFloat(sr);
-        AnimNode.ReadFloat(sr);
 
         AnimNode.ReadFloat(sr);
         AnimNode.ReadInt(sr);

@@ -224,14 +224,14 @@ using Microsoft.Xna.Framework.Graphics;
             if (startQuad == null)
             {
                 startQuad = newQuad;
-
-                addTo = newQuad;
             }
             else
             {
                 if (parentStartChild) if (oldQuad != null) addTo = oldQuad;
 
-                addTo.SetChildDirect(newQuad);
+                // With no addTo the quad is a sibling of the start quad, in the mesh's Next chain.
+                if (addTo == null) AnimNode.RecursiveFindNextEnd(startQuad).SetNextDirect(newQuad);
+                else addTo.SetChildDirect(newQuad);
             }                
 
             // Siblings are built before children, and both reuse the same addTo.

@@ -18,7 +18,7 @@ public class Quad : AnimNode
     public static Vector2 graphicsSize;
 
     public static float aspectRatio = 1f;
-    public static float staticDepth = 1f;
+    public static float staticDepth = 0f;
     public static float staticDepthY = 1f;
     public string fileName = string.Empty;
     public static Blend staticBlendMode = Blend.Zero;
@@ -546,17 +546,19 @@ public class Quad : AnimNode
             {
                 
 
-                 // Resets the shared batch so the first quad's vertices start at index zero. Only
-                 // the first six entries are read as extents.
+                 // Resets the shared batch so the quad's vertex starts at index zero.
                  vertexIndex = 0;
 
                 SetVerts(Vector2.Zero, 1);
 
-                for (int vertGroup = 0; vertGroup < vertexGroupNum; vertGroup++)
-                    {
-                        Vector2 pos = new Vector2(quadVertices[vertGroup].Position.X, quadVertices[vertGroup].Position.Y);
-                        CollHelp.GatherPointExtents(pos, vertExtents);
-                    }
+                // The sprite's four world corners: from its top-left corner along its turned width
+                // and height (the sprite's rows run down, against world +Y).
+                Vector2 across = sourceRect.Width * spriteScale.X * MathHelp.AngToVector(-spriteAngle);
+                Vector2 down = MathHelp.RotateVector(new Vector2(0, -sourceRect.Height * spriteScale.Y), -spriteAngle);
+                CollHelp.GatherPointExtents(bindTestVertPos[0], vertExtents);
+                CollHelp.GatherPointExtents(bindTestVertPos[0] + across, vertExtents);
+                CollHelp.GatherPointExtents(bindTestVertPos[0] + down, vertExtents);
+                CollHelp.GatherPointExtents(bindTestVertPos[0] + across + down, vertExtents);
             }
 
             protected Vector3 RotateVerts(Vector3 vec, float cos, float sin)

@@ -254,7 +254,8 @@ public class QuadTwoJoint : Quad
 
                 Joint j = vertOffset[i].joint;
                 vertOffset[i].pos = pos - j.drawInfo.pos;
-                vertOffset[i].angle = vertOffset[i].angle - j.drawInfo.angle;
+                // From the first joint's angle, which SetVerts turns the vertex by on either joint.
+                vertOffset[i].angle = vertOffset[i].angle - bindJoint.drawInfo.angle;
                 vertOffset[i].scale = vertOffset[i].scale - j.drawInfo.scale;
                 vertOffset[i].tint = vertOffset[i].tint - j.drawInfo.tint;
                 vertOffset[i].alpha = vertOffset[i].alpha - j.drawInfo.alpha;
@@ -428,8 +429,8 @@ public class QuadTwoJoint : Quad
         spritePos = MathHelp.RotateVector(spritePos, angle);    //Apply our rot
         if (useJoint != null)
         {
-            //Scale
-            spriteScale = useJoint.drawInfo.scale * scale * zoom;
+            // The same scale as the offset below: the joint's plus the difference kept at bind time.
+            spriteScale = (useJoint.drawInfo.scale + vertOffset[0].scale) * scale * zoom;
 
             //Offset position by vertex offset
             Vector2 transVertOfs = new Vector2(vertOffset[0].pos.X + pos.X, vertOffset[0].pos.Y + pos.Y);

@@ -71,12 +71,11 @@ public class TextGroup : AnimNode
         }
 
 
-        // The first node built becomes the start and the anchor; later siblings are attached
-        // through addTo.
+        // The first node built becomes the start; its siblings join its Next chain, and children
+        // are attached through addTo.
         if (startTextNode == null)
         {
             startTextNode = newTextNode;
-            addTo = newTextNode;
         }
         else
         {
@@ -91,7 +90,14 @@ public class TextGroup : AnimNode
                 }
             }
 
-            addTo.SetChildDirect(newTextNode);
+            if (addTo == null)
+            {
+                RecursiveFindNextEnd(startTextNode).SetNextDirect(newTextNode);
+            }
+            else
+            {
+                addTo.SetChildDirect(newTextNode);
+            }
         }
 
         if (copyFrom.Next != null)

@@ -719,7 +719,7 @@ public class VerletNode : AnimNode
             }
             for (int i = 1; i < startHeadingNum; ++i)
             {
-                currentVec += segmentLength[i] * dirVec;
+                currentVec += segmentLength[i - 1] * dirVec;
                 pointList[i] = Vector2.Lerp(currentVec, pointList[i], 0.5f);
                 oldPointList[i] = pointList[i];
             }

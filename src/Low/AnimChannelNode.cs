@@ -157,7 +157,7 @@ namespace Low
         public void Copy(ref AnimChannelNode destNode)
         {
             // Only the pose is transferred; destNode keeps its own frame number and tangents.
-            destNode.NodeInfo = NodeInfo;
+            destNode.NodeInfo.Set(NodeInfo);
         }
     }
 }

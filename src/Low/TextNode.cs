@@ -128,9 +128,8 @@ namespace Low
             this.LoadedBindJointId = realNode.LoadedBindJointId;
             this.LoadedBindJointTwoId = realNode.LoadedBindJointTwoId;
 
-            // The field is written first and FontIndex last, so a font change measures the new
-            // text; if the font index is the same, halfSize is not recomputed.
-            this.mainText = realNode.MainText;
+            // The text is measured as it is set, and again by FontIndex if the font changes.
+            this.MainText = realNode.MainText;
             FontIndex = realNode.FontIndex;
         }
 
@@ -516,9 +515,8 @@ namespace Low
             this.Alpha = ReadFloat(sr);
             this.BlendMode = (Blend)ReadInt(sr);
 
-            // The text is set before FontIndex, so a different font index re-measures the loaded
-            // text; a matching index leaves halfSize sized for the default string.
-            this.mainText = ReadString(sr);
+            // The text is measured as it is set, and again by FontIndex if the font changes.
+            this.MainText = ReadString(sr);
 
             this.FontIndex = ReadInt(sr);
 

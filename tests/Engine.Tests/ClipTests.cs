@@ -4,7 +4,7 @@ using SkelScene = SkeletonTests.SkelScene;
 
 public class ClipTests
 {
-    const int T = 0; // LowGame.editorThreadIndex
+    static readonly int T = LowGame.editorThreadIndex;
 
     static JointSpaceInfo Key(float x, float angleDeg = 0f)
     {
@@ -119,17 +119,18 @@ public class ClipTests
         {
             Joint root, arm;
             Skeleton refPose = RefPose(game, out root, out arm).skel;
+            // Change the middle key of a plain clip, or the last key of a looping one (the first
+            // key's tangent wraps round to it).
             foreach (bool looping in new[] { false, true })
             {
                 AnimChannelList edited = ListOf(Clip(refPose, 1, 30, looping), root);
                 AnimChannelList fresh = ListOf(Clip(refPose, 1, 30, looping), root);
-                float[] before = { 0, 10, 0 }, after = { 0, 50, 0 };
-                int changed = looping ? 20 : 10;
-                after = looping ? new float[] { 0, 10, 30 } : after;
                 int[] frames = { 1, 10, 20 };
+                float[] after = looping ? new float[] { 0, 10, 30 } : new float[] { 0, 50, 0 };
+                int changed = looping ? 20 : 10;
                 for (int i = 0; i < 3; i++)
                 {
-                    edited.AddNewInfo(frames[i], Key(before[i]));
+                    edited.AddNewInfo(frames[i], Key(i == 1 ? 10 : 0));
                     fresh.AddNewInfo(frames[i], Key(after[i]));
                 }
                 edited.CalcTangents(1);

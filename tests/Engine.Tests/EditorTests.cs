@@ -46,7 +46,7 @@ public class EditorTests
     /// <summary>
     /// Draws into a black render target the size of the window and returns its pixels.
     /// </summary>
-    static Color[] Render(LowGame game, Action draw, string savePng = null)
+    static Color[] Render(LowGame game, Action draw)
     {
         GraphicsDevice device = game.GraphicsDevice;
         PresentationParameters pp = device.PresentationParameters;
@@ -58,13 +58,6 @@ public class EditorTests
             device.SetRenderTarget(null);
             Color[] pixels = new Color[target.Width * target.Height];
             target.GetData(pixels);
-            if (savePng != null)
-            {
-                using (FileStream fs = File.Create(savePng))
-                {
-                    target.SaveAsPng(fs, target.Width, target.Height);
-                }
-            }
             return pixels;
         }
     }
@@ -160,8 +153,41 @@ public class EditorTests
             Joint j = skel.AddJoint(scene, Vector2.Zero);
             Assert.Same(g, i.Parent);
             AssertBoxesMirror(scene);
+            AssertRowsFollowTree(game, scene);
         });
     }
+
+    /// <summary>
+    /// Expands the outliner rooted at scene's box and clicks each row: the box there must be that
+    /// of the node in the same place of a walk down the node tree.
+    /// </summary>
+    static void AssertRowsFollowTree(LowGame game, Scene scene)
+    {
+        List<(AnimNode node, int depth)> rows = new List<(AnimNode, int)>();
+        void Walk(AnimNode node, int depth)
+        {
+            for (; node != null; node = node.Next)
+            {
+                rows.Add((node, depth));
+                if (node.StartChild != null)
+                {
+                    node.nodeBox.Expander.ON = true;
+                    Walk(node.StartChild, depth + 1);
+                }
+            }
+        }
+        Walk(scene, 0);
+        float row = Font(game).LineHeight + 7;
+        GameMouse mouse = new GameMouse();
+        for (int k = 0; k < rows.Count; k++)
+        {
+            bool wasOn = rows[k].node.nodeBox.ON;
+            Click(mouse, new Vector2(16 * rows[k].depth + 3, (k + 0.5f) * row));
+            Assert.True(scene.nodeBox.Update(mouse));
+            Assert.NotEqual(wasOn, rows[k].node.nodeBox.ON);
+        }
+    }
+
     /// <summary>
     /// Saves skel and loads it into a new skeleton under a scene, handing onCallback to Load as
     /// the editor does.
@@ -224,14 +250,24 @@ public class EditorTests
             Assert.True(child.nodeBox.ON);
             Assert.Same(child.nodeBox, called[1]);
 
-            // collapsed: the child row is gone, and an inactive box takes no click
+            // collapsed: the child row is gone; a click on the expander beside the box opens it
             root.nodeBox.Expander.ON = false;
             Click(mouse, childRow);
             Assert.False(outliner.Update(mouse));
+            Click(mouse, new Vector2(32 + font.MeasureString(root.nodeBox.Text) + 10, rootRow.Y));
+            Assert.True(outliner.Update(mouse));
+            Assert.True(root.nodeBox.Expander.ON);
+            Assert.Equal(2, called.Count);
+            Click(mouse, childRow);
+            Assert.True(outliner.Update(mouse));
+            Assert.False(child.nodeBox.ON);
+            // an inactive box, with its children, takes no click
             root.nodeBox.Active = false;
             Click(mouse, rootRow);
             Assert.False(outliner.Update(mouse));
-            Assert.Equal(2, called.Count);
+            Click(mouse, childRow);
+            Assert.False(outliner.Update(mouse));
+            Assert.Equal(3, called.Count);
         });
     }
     [Fact]
@@ -252,7 +288,7 @@ public class EditorTests
             Assert.True(hidden.nodeBox.ObjHidden);
 
             int row = (int)font.LineHeight + 7;
-            Color[] pixels = Render(game, () => scene.nodeBox.Draw(game.graphics, null), "/tmp/h7-outliner.png");
+            Color[] pixels = Render(game, () => scene.nodeBox.Draw(game.graphics, null));
             // text rows: the shown joint's white, the hidden joint's grey
             Rectangle shownText = new Rectangle(52, 3 * row + 3, 20, row - 7);
             Rectangle hiddenText = new Rectangle(52, 4 * row + 3, 20, row - 7);
@@ -331,6 +367,344 @@ public class EditorTests
             console.Update(1900);
             Assert.True(shown() > 0);
             Assert.Equal("saved", console.ShowString);
+        });
+    }
+    /// <summary>
+    /// A png, left half red and right half blue, in a folder of its own; returns its path.
+    /// </summary>
+    static string MakePng(LowGame game, int width, int height)
+    {
+        string dir = Path.Combine(Path.GetTempPath(), "h7_" + Guid.NewGuid());
+        Directory.CreateDirectory(dir);
+        string file = Path.Combine(dir, "tex.png");
+        Color[] texels = new Color[width * height];
+        for (int i = 0; i < texels.Length; i++)
+        {
+            texels[i] = i % width < width / 2 ? Color.Red : Color.Blue;
+        }
+        using (Texture2D tex = new Texture2D(game.GraphicsDevice, width, height))
+        using (FileStream fs = File.Create(file))
+        {
+            tex.SetData(texels);
+            tex.SaveAsPng(fs, width, height);
+        }
+        return file;
+    }
+
+    static Quad AddQuad(LowGame game, Scene scene, string png, Vector2 pos)
+    {
+        Mesh mesh = new Mesh("mesh");
+        scene.Child = mesh;
+        FileMan fileMan = new FileMan(game, Path.GetDirectoryName(png), false);
+        return mesh.AddQuad(pos, game.graphics, "tex.png", png, null, fileMan, game.worldMatrix, game.viewMatrix,
+            game.projectionMatrix);
+    }
+
+    [Fact]
+    public void UVToolKeysAndMouseChangeTheUVsAndApplyChangeSetsThemOnASelectedQuad()
+    {
+        GameHost.Run(game =>
+        {
+            BitmapFont font = Font(game);
+            string png = MakePng(game, 64, 64);
+            UVTool tool = new UVTool(game, new Vector2(700, 10), TBox.buttonColor, font, LowGame.colorSquare);
+            tool.LoadTexture(png, null);
+            GameMouse mouse = new GameMouse();
+            mouse.Update(MouseAt(new Vector2(400, 400)));
+
+            // The tool draws in a viewport of its own, 425 pixels square, which the texture fills
+            // and in which a UV corner u, v lies at pixel (425u, 425v). Shown only while ON.
+            tool.uvMin = new Vector2(0.25f, 0.25f);
+            tool.uvMax = new Vector2(0.75f, 0.5f);
+            Func<Color[]> draw = () => Render(game, () =>
+            {
+                game.GraphicsDevice.Viewport = new Viewport(0, 0, 425, 425);
+                tool.Draw(game.graphics, mouse, game.debugDraw);
+            });
+            int w = game.GraphicsDevice.PresentationParameters.BackBufferWidth;
+            Assert.Equal(Color.Black, draw()[10 * w + 10]);
+            tool.ON = true;
+            Color[] pixels = draw();
+            Assert.Equal(Color.Red, pixels[10 * w + 10]);
+            Assert.Equal(Color.Blue, pixels[415 * w + 415]);
+            Assert.Equal(Color.Red, pixels[150 * w + 150]);
+            Func<int, int, bool> white = (x, y) =>
+                Array.Exists(pixels[(y * w + x - 2)..(y * w + x + 3)], c => c == Color.White);
+            Assert.True(white(106, 150) && white(319, 150));
+            Assert.False(white(150, 150) || white(340, 150));
+
+            bool accept = false;
+            Keys[] none = new Keys[0];
+            Func<Keys, bool> press = key =>
+            {
+                SetKeys(game, none, new[] { key });
+                mouse.Update(MouseAt(new Vector2(400, 400)));
+                return tool.UpdateInput(mouse, true, ref accept);
+            };
+            tool.uvMin = new Vector2(0.25f, 0.25f);
+            tool.uvMax = new Vector2(0.75f, 0.5f);
+            Assert.True(press(Keys.Left));
+            Assert.Equal(new Vector2(0.75f, 0.25f), tool.uvMin);
+            Assert.Equal(new Vector2(0.25f, 0.5f), tool.uvMax);
+            Assert.True(press(Keys.Up));
+            Assert.Equal(new Vector2(0.75f, 0.5f), tool.uvMin);
+            Assert.Equal(new Vector2(0.25f, 0.25f), tool.uvMax);
+            Assert.True(press(Keys.Home));
+            Assert.Equal(Vector2.Zero, tool.uvMin);
+            Assert.Equal(Vector2.One, tool.uvMax);
+            // a quarter turn about the centre
+            tool.uvMin = new Vector2(0.25f, 0.25f);
+            tool.uvMax = new Vector2(0.75f, 0.75f);
+            Assert.True(press(Keys.Right));
+            Assert.Equal(0.25f, tool.uvMax.X, 5);
+            Assert.Equal(0.75f, tool.uvMax.Y, 5);
+            Assert.Equal(0.75f, tool.uvMin.X, 5);
+            Assert.Equal(0.25f, tool.uvMin.Y, 5);
+            Assert.Equal(MathHelper.PiOver2, tool.uvAngle, 5);
+            Assert.True(press(Keys.Down));
+            Assert.Equal(0, tool.uvAngle, 5);
+            Assert.False(accept);
+            Assert.True(press(Keys.Enter));
+            Assert.True(accept);
+
+            // the left button drags uvMin, the right uvMax, a pixel a thousandth, kept in 0..1
+            press(Keys.Home);
+            SetKeys(game, none, none);
+            mouse.Update(MouseAt(new Vector2(100, 100), left: true));
+            mouse.Update(MouseAt(new Vector2(200, 100), left: true));
+            Assert.True(tool.UpdateInput(mouse, true, ref accept));
+            Assert.Equal(0.1f, tool.uvMin.X, 5);
+            mouse.Update(MouseAt(new Vector2(0, 100), right: true));
+            Assert.True(tool.UpdateInput(mouse, true, ref accept));
+            Assert.Equal(0.8f, tool.uvMax.X, 5);
+            Assert.Equal(0.1f, tool.uvMin.X, 5);
+            mouse.Update(MouseAt(new Vector2(5000, 100), left: true, right: true));
+            Assert.True(tool.UpdateInput(mouse, true, ref accept));
+            Assert.Equal(1, tool.uvMin.X);
+            Assert.Equal(1, tool.uvMax.X);
+            // outside the work area, or with no button, the mouse changes nothing
+            mouse.Update(MouseAt(new Vector2(0, 100), left: true));
+            Assert.False(tool.UpdateInput(mouse, false, ref accept));
+            mouse.Update(MouseAt(new Vector2(100, 100)));
+            Assert.False(tool.UpdateInput(mouse, true, ref accept));
+            Assert.Equal(1, tool.uvMin.X);
+
+            Assert.True(press(Keys.Escape));
+            Assert.False(tool.ON);
+
+            Scene scene = new Scene(game, "scene");
+            Quad quad = AddQuad(game, scene, png, Vector2.Zero);
+            tool.uvMin = new Vector2(0.25f, 0);
+            tool.uvMax = new Vector2(0.75f, 0.5f);
+            Assert.False(tool.ApplyChange(quad, mouse));
+            Assert.Equal(Vector2.One, quad.uvMax);
+            Assert.False(tool.ApplyChange(null, mouse));
+            quad.Selected = true;
+            Assert.True(tool.ApplyChange(quad, mouse));
+            Assert.Equal(new Vector2(0.25f, 0), quad.uvMin);
+            Assert.Equal(new Vector2(0.75f, 0.5f), quad.uvMax);
+            Assert.Equal(new Rectangle(16, 0, 32, 32), quad.sourceRect);
+            Directory.Delete(Path.GetDirectoryName(png), true);
+        });
+    }
+    [Fact]
+    public void DebugDrawShowsSkeletonCollisionVerletQuadAndBBoxWhereTheCameraPutsThem()
+    {
+        GameHost.Run(game =>
+        {
+            Font(game);
+            Vector2 oldCamPos = game.camInfo.Pos;
+            float oldZoom = game.camInfo.Zoom;
+            game.camInfo.Pos = new Vector2(40, -30);
+            game.camInfo.Zoom = 0.8f;
+            try
+            {
+                Scene scene = new Scene(game, "scene");
+                Skeleton skel = new Skeleton("skel");
+                scene.Child = skel;
+                Joint j0 = skel.AddJoint(scene, new Vector2(-250, -150));
+                j0.ToggleSelect();
+                Joint j1 = skel.AddJoint(scene, new Vector2(0, 120));
+                j0.ToggleSelect();
+                j1.ToggleSelect();
+                Joint j2 = skel.AddJoint(scene, new Vector2(0, 120));
+                j1.ToggleSelect();
+                Joint hidden = skel.AddJoint(scene, new Vector2(150, 0));
+                hidden.DrawOn = false;
+                skel.UpdateTree(1, 1, 16, null, 0);
+                VerletNode chain = skel.AddVerletNode();
+                chain.Bind(j0, j0, null, j2, null, null);
+                chain.angleLimitSign[0] = 1;
+
+                CollGroup colls = new CollGroup("colls");
+                scene.Child = colls;
+                CollNode circle = colls.AddColl(new Vector2(200, 120));
+                circle.CollStyle = CollNode.Style.CIRCLE;
+                CollNode rect = colls.AddColl(new Vector2(200, -100));
+                rect.Scale = new Vector2(0.6f, 0.3f);
+                rect.Angle = 0.3f;
+                CollNode line = colls.AddColl(new Vector2(-100, 150));
+                line.CollStyle = CollNode.Style.LINE;
+
+                string png = MakePng(game, 64, 64);
+                Quad quad = AddQuad(game, scene, png, new Vector2(-20, 40));
+                BBox bbox = new BBox(new Vector2(30, 20), new Vector2(-30, -20));
+                Vector2 bboxPos = new Vector2(-200, 200);
+
+                // the quad's outline comes from where it was last drawn
+                Render(game, () =>
+                {
+                    LowGame.SpriteBatchBegin();
+                    ((Mesh)quad.Parent).Draw(game.graphics, game.camInfo);
+                    LowGame.spriteBatch.End();
+                });
+                Color[] pixels = Render(game, () =>
+                {
+                    skel.DebugDraw(game.debugDraw, Vector3.One, false, false);
+                    colls.DebugDraw(game.debugDraw);
+                    ((Mesh)quad.Parent).DebugDraw(game.debugDraw);
+                    bbox.DebugDraw(bboxPos, game.debugDraw, Vector3.One);
+                    bbox.DebugDrawIgnoreCamera(bboxPos, game.debugDraw, Vector3.One);
+                });
+                Func<Vector2, bool> lit = p => Brightest(game, pixels, Around(WorldToWindow(game, p), 2)) > 0;
+                Func<Vector2, Color> at = p =>
+                {
+                    Point w = WorldToWindow(game, p);
+                    return pixels[w.Y * game.GraphicsDevice.PresentationParameters.BackBufferWidth + w.X];
+                };
+
+                // joints: a ring round each shown joint, none round the hidden one
+                float r = j0.DebugRenderScaleX(j0.drawInfo);
+                foreach (Joint j in new[] { j0, j1, j2 })
+                {
+                    Assert.True(lit(j.DrawPos + new Vector2(r, 0)) && lit(j.DrawPos - new Vector2(r, 0)));
+                }
+                Assert.False(lit(hidden.DrawPos + new Vector2(r, 0)));
+                // the chain's angle limit: a green arc of radius 20 about its first joint
+                float mid = 0.5f * (chain.angleLimitMin[0] + chain.angleLimitMax[0]) + j0.drawInfo.angle - MathHelper.PiOver2;
+                Assert.True(lit(j0.DrawPos + 20 * MathHelp.AngToVector(mid)));
+                // collision shapes: circle edge, turned rectangle corner, line end
+                Assert.True(lit(circle.Pos + new Vector2(0, 50)) && lit(circle.Pos - new Vector2(50, 0)));
+                Assert.True(lit(rect.Pos + MathHelp.RotateVector(new Vector2(30, 15), 0.3f)));
+                Assert.True(lit(line.Pos + new Vector2(25, 25)) && lit(((CollTwoJoint)line).EndPos));
+                // the quad's outline: its 64 pixel texture about its position
+                Assert.True(lit(quad.Pos + new Vector2(32, 0)) && lit(quad.Pos + new Vector2(0, -32)));
+                Assert.False(lit(quad.Pos + new Vector2(16, 0)) || lit(quad.Pos + new Vector2(40, 0)));
+                // the box, once through the camera and once in centred pixels
+                Assert.True(lit(bboxPos + new Vector2(30, 0)) && lit(bboxPos + new Vector2(0, -20)));
+                int w = game.GraphicsDevice.PresentationParameters.BackBufferWidth;
+                int h = game.GraphicsDevice.PresentationParameters.BackBufferHeight;
+                Assert.True(Brightest(game, pixels, Around(new Point(w / 2 - 170, h / 2 - 200), 1)) > 0);
+                Directory.Delete(Path.GetDirectoryName(png), true);
+            }
+            finally
+            {
+                game.camInfo.Pos = oldCamPos;
+                game.camInfo.Zoom = oldZoom;
+            }
+        });
+    }
+    /// <summary>
+    /// Picking goes through the editor's hook LowGame.MouseScreenPos, the mouse in the world; the
+    /// base game's hook puts it at the world origin, so the shapes are placed about it.
+    /// </summary>
+    [Fact]
+    public void MouseTouchingFindsJointsQuadsCollisionShapesAndTextUnderTheMouse()
+    {
+        GameHost.Run(game =>
+        {
+            Font(game);
+            Assert.Equal(Vector2.Zero, game.MouseScreenPos());
+            Vector2 oldCamPos = game.camInfo.Pos;
+            float oldZoom = game.camInfo.Zoom;
+            GameMouse mouse = new GameMouse();
+            string png = MakePng(game, 64, 64);
+            try
+            {
+                Scene scene = new Scene(game, "scene");
+                Skeleton skel = new Skeleton("skel");
+                scene.Child = skel;
+                Joint joint = skel.AddJoint(scene, Vector2.Zero);
+                CollGroup colls = new CollGroup("colls");
+                scene.Child = colls;
+                CollNode circle = colls.AddColl(Vector2.Zero);
+                circle.CollStyle = CollNode.Style.CIRCLE;
+                CollNode rect = colls.AddColl(Vector2.Zero);
+                // the older one-joint shapes, as files load them, pick as the two-joint ones do
+                CollNode oneCircle = new CollOneJoint(Vector2.Zero, "one");
+                oneCircle.CollStyle = CollNode.Style.CIRCLE;
+                CollNode oneRect = new CollOneJoint(Vector2.Zero, "one");
+                TextGroup texts = new TextGroup("texts");
+                scene.Child = texts;
+                TextNode text = texts.AddTextNode(Vector2.Zero);
+                Quad quad = AddQuad(game, scene, png, Vector2.Zero);
+
+                // Each shape placed at offset from the mouse, under a camera; which are found, in
+                // the order joint, circle, rectangle, text, quad. A joint reaches its debugRad
+                // plus the mouse's half size in pixels; the rest their shapes plus the mouse's.
+                Func<Vector2, float, float, Vector2, bool[]> touching = (camPos, zoom, angle, offset) =>
+                {
+                    game.camInfo.Pos = camPos;
+                    game.camInfo.Zoom = zoom;
+                    joint.Pos = offset;
+                    skel.UpdateTree(1, 1, 16, null, 0);
+                    circle.Pos = offset;
+                    rect.Pos = offset;
+                    rect.Angle = angle;
+                    oneCircle.Pos = offset;
+                    oneRect.Pos = offset;
+                    oneRect.Angle = angle;
+                    text.Pos = offset;
+                    text.Angle = angle;
+                    quad.Pos = offset;
+                    quad.Angle = angle;
+                    Render(game, () =>
+                    {
+                        LowGame.SpriteBatchBegin();
+                        ((Mesh)quad.Parent).Draw(game.graphics, game.camInfo);
+                        LowGame.spriteBatch.End();
+                    });
+                    Assert.Equal(circle.MouseTouching(mouse, game.camInfo), oneCircle.MouseTouching(mouse, game.camInfo));
+                    Assert.Equal(rect.MouseTouching(mouse, game.camInfo), oneRect.MouseTouching(mouse, game.camInfo));
+                    return new[] { joint.MouseTouching(mouse, game.camInfo), circle.MouseTouching(mouse, game.camInfo),
+                        rect.MouseTouching(mouse, game.camInfo), text.MouseTouching(mouse, game.camInfo),
+                        quad.MouseTouching(mouse, game.camInfo) };
+                };
+                bool T = true, F = false;
+                Vector2 none = Vector2.Zero;
+                // text is half a line tall and half "Temp String" wide; quads 32 each way
+                Assert.Equal(new[] { T, T, T, T, T }, touching(none, 1, 0, Vector2.Zero));
+                Assert.Equal(new[] { T, T, T, T, T }, touching(none, 1, 0, new Vector2(8, 0)));
+                Assert.Equal(new[] { F, T, T, T, T }, touching(none, 1, 0, new Vector2(25, -5)));
+                Assert.Equal(new[] { F, T, T, F, F }, touching(none, 1, 0, new Vector2(0, 40)));
+                Assert.Equal(new[] { F, F, T, F, F }, touching(none, 1, 0, new Vector2(-45, 45)));
+                Assert.Equal(new[] { F, F, F, F, F }, touching(none, 1, 0, new Vector2(-120, 90)));
+                // turned: the corner of the unturned box is outside, a point along the turn inside
+                Assert.Equal(new[] { F, F, F, F, F }, touching(none, 1, 0.6f, new Vector2(52, 52)));
+                Assert.Equal(new[] { F, T, T, T, T }, touching(none, 1, 0.3f, new Vector2(20, 3)));
+                // panned and zoomed, the same shapes under the mouse are found
+                Vector2 pan = new Vector2(100, -50);
+                Assert.Equal(new[] { T, T, T, T, T }, touching(pan, 2, 0, Vector2.Zero));
+                Assert.Equal(new[] { F, T, T, T, F }, touching(pan, 2, 0, new Vector2(40, 0)));
+                Assert.Equal(new[] { F, F, F, F, F }, touching(pan, 2, 0, new Vector2(-120, 90)));
+                Assert.Equal(new[] { T, T, T, T, T }, touching(pan, 0.5f, 0.3f, new Vector2(3, 0)));
+
+                // hidden shapes are not picked
+                joint.DrawOn = false;
+                circle.DrawOn = false;
+                rect.DrawOn = false;
+                text.DrawOn = false;
+                quad.DrawOn = false;
+                Assert.False(joint.MouseTouching(mouse, game.camInfo) || circle.MouseTouching(mouse, game.camInfo) ||
+                    rect.MouseTouching(mouse, game.camInfo) || text.MouseTouching(mouse, game.camInfo) ||
+                    quad.MouseTouching(mouse, game.camInfo));
+            }
+            finally
+            {
+                game.camInfo.Pos = oldCamPos;
+                game.camInfo.Zoom = oldZoom;
+                Directory.Delete(Path.GetDirectoryName(png), true);
+            }
         });
     }
 }

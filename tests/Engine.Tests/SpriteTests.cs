@@ -1,23 +1,30 @@
 using System;
 using System.IO;
+using System.Linq;
 using Microsoft.Xna.Framework;
 using Microsoft.Xna.Framework.Graphics;
 
 /// <summary>
-/// The smallest scene a game would write: a skeleton, a skin list and FindJoint over its joints.
+/// The smallest scene a game would write: a skeleton of two joints (j1 at (100, 0) under j0 at
+/// the origin), a skin list of pngs in its own folder, and FindJoint over the joints. Also the
+/// drawing and file helpers the sprite, text and camera tests share.
 /// </summary>
 public class DrawScene : Scene
 {
     public Skeleton skel;
+    public Joint j0, j1;
     public string root;
 
-    public DrawScene(LowGame game) : base(game, "scene")
+    public DrawScene(LowGame game, Vector2 origin) : base(game, "scene")
     {
         root = Path.Combine(Path.GetTempPath(), "h6_" + Guid.NewGuid());
         Directory.CreateDirectory(Path.Combine(root, FileMan.TextureFolder));
         game.fileMan = new FileMan(game, root, false);
         skel = new Skeleton("skel");
         Child = skel;
+        j0 = skel.AddJoint(this, origin);
+        j1 = skel.AddJoint(this, new Vector2(100, 0));
+        Pose();
     }
 
     /// <summary>
@@ -25,26 +32,33 @@ public class DrawScene : Scene
     /// </summary>
     public string AddSkin(string name, int w, int h, Color color)
     {
-        Texture2D tex = new Texture2D(editor.GraphicsDevice, w, h);
-        Color[] data = new Color[w * h];
-        Array.Fill(data, color);
-        tex.SetData(data);
-        string path = editor.fileMan.GetFullTextureFileName(name);
-        using (FileStream fs = File.Create(path))
+        using (Texture2D tex = new Texture2D(editor.GraphicsDevice, w, h))
         {
-            tex.SaveAsPng(fs, w, h);
+            tex.SetData(Enumerable.Repeat(color, w * h).ToArray());
+            using (FileStream fs = File.Create(editor.fileMan.GetFullTextureFileName(name)))
+            {
+                tex.SaveAsPng(fs, w, h);
+            }
         }
-        tex.Dispose();
         textureFileList.Add(new TextureFileName(name));
-        return path;
+        return editor.fileMan.GetFullTextureFileName(name);
+    }
+
+    public T Add<T>(T node) where T : AnimNode
+    {
+        Child = node;
+        return node;
+    }
+
+    public Quad AddQuad(Mesh mesh, Vector2 pos, string skin)
+    {
+        LowGame g = editor;
+        return mesh.AddQuad(pos, g.graphics, skin, g.fileMan.GetFullTextureFileName(skin), null, g.fileMan, g.worldMatrix, g.viewMatrix, g.projectionMatrix);
     }
 
     public override void FindJoint(int id, ref AnimNode joint)
     {
-        if (skel.JointStart != null)
-        {
-            AnimNode.RecursiveFindNodeById(skel.JointStart, id, ref joint);
-        }
+        AnimNode.RecursiveFindNodeById(skel.JointStart, id, ref joint);
     }
 
     public void Pose()
@@ -53,7 +67,27 @@ public class DrawScene : Scene
     }
 
     /// <summary>
-    /// Runs draw inside a sprite batch on a target the size of the window and reads it back.
+    /// Saves node to a file and reads it back into the game's draw node buffer, as a game loads.
+    /// </summary>
+    public ByteArray SaveAndRead(AnimNode node, Func<string, string> edit = null)
+    {
+        string file = Path.Combine(root, "node" + Guid.NewGuid() + ".art");
+        using (FileStream fs = File.Create(file))
+        {
+            node.Save(fs, fileVersion);
+        }
+        if (edit != null)
+        {
+            File.WriteAllText(file, edit(File.ReadAllText(file)));
+        }
+        ByteArray ba = editor.GetDrawNodeByteArray();
+        ByteCounter.ReadByteArray(ba, new BinaryReader(File.OpenRead(file)), file);
+        return ba;
+    }
+
+    /// <summary>
+    /// Runs draw inside the game's sprite batch on a target the size of the window and reads it
+    /// back.
     /// </summary>
     public static Color[] Render(LowGame game, Action draw)
     {
@@ -69,19 +103,18 @@ public class DrawScene : Scene
             gd.SetRenderTarget(null);
             Color[] px = new Color[w * h];
             rt.GetData(px);
-            if (saveTo != null)
-            {
-                using (FileStream fs = File.Create(saveTo)) rt.SaveAsPng(fs, w, h);
-            }
             return px;
         }
     }
-    public static string saveTo = null;
+
+    public static bool Red(Color c) { return c.R > 128 && c.B < 100; }
+    public static bool Blue(Color c) { return c.B > 128 && c.R < 100; }
+    public static bool Lit(Color c) { return c.R > 100 || c.G > 100 || c.B > 100; }
 
     /// <summary>
-    /// The centre and size of the pixels brighter than black, in window pixels.
+    /// The box of the pixels that match, in window pixels.
     /// </summary>
-    public static Rectangle Lit(LowGame game, Color[] px, Func<Color, bool> match)
+    public static Rectangle Box(LowGame game, Color[] px, Func<Color, bool> match)
     {
         int w = game.GraphicsDevice.PresentationParameters.BackBufferWidth;
         int minX = int.MaxValue, minY = int.MaxValue, maxX = -1, maxY = -1;
@@ -89,78 +122,236 @@ public class DrawScene : Scene
         {
             if (match(px[i]))
             {
-                int x = i % w, y = i / w;
-                minX = Math.Min(minX, x); maxX = Math.Max(maxX, x);
-                minY = Math.Min(minY, y); maxY = Math.Max(maxY, y);
+                minX = Math.Min(minX, i % w); maxX = Math.Max(maxX, i % w);
+                minY = Math.Min(minY, i / w); maxY = Math.Max(maxY, i / w);
             }
         }
         return maxX < 0 ? Rectangle.Empty : new Rectangle(minX, minY, maxX - minX + 1, maxY - minY + 1);
+    }
+
+    /// <summary>
+    /// Asserts that box is w x h pixels (within tol) centred where the camera puts world point p.
+    /// </summary>
+    public static void AssertAt(LowGame game, Rectangle box, Vector2 p, CamInfo cam, float w, float h, float tol = 1.5f)
+    {
+        Vector2 at = TBox.PosToScreen(game.graphics, p, cam.Pos, cam.Zoom);
+        Vector2 centre = new Vector2(box.X + 0.5f * box.Width, box.Y + 0.5f * box.Height);
+        string msg = "box " + box + " expected centre " + at + " size " + w + "x" + h;
+        Assert.True(Vector2.Distance(centre, at) <= tol, msg);
+        Assert.True(Math.Abs(box.Width - w) <= tol && Math.Abs(box.Height - h) <= tol, msg);
     }
 }
 
 public class SpriteTests
 {
     [Fact]
-    public void Explore()
+    public void QuadFromAPngIsDrawnWhereItsJointPutsIt()
     {
         GameHost.Run(game =>
         {
-            if (LowGame.fonts[0] == null) game.AddFont("Font");
-            DrawScene scene = new DrawScene(game);
-            string red = scene.AddSkin("red", 20, 10, Color.Red);
-            Joint j0 = scene.skel.AddJoint(scene, new Vector2(0, 0));
-            Joint j1 = scene.skel.AddJoint(scene, new Vector2(100, 0));
+            DrawScene scene = new DrawScene(game, Vector2.Zero);
+            scene.AddSkin("red", 20, 10, Color.Red);
+            Mesh mesh = scene.Add(new Mesh("mesh"));
+            Quad quad = scene.AddQuad(mesh, new Vector2(100, 50), "red");
+            CamInfo cam = new CamInfo();
+            Func<Rectangle> drawn = () => DrawScene.Box(game, DrawScene.Render(game, () => mesh.Draw(game.graphics, cam)), DrawScene.Red);
+
+            DrawScene.AssertAt(game, drawn(), new Vector2(100, 50), cam, 20, 10);
+            quad.Bind(scene.j1);
+            DrawScene.AssertAt(game, drawn(), new Vector2(100, 50), cam, 20, 10);
+            scene.j1.Pos = new Vector2(100, 100);
+            scene.j1.Scale = new Vector2(2, 2);
             scene.Pose();
-            Mesh mesh = new Mesh("mesh");
-            scene.Child = mesh;
-            Quad q = mesh.AddQuad(new Vector2(100, 50), game.graphics, "red", red, null, game.fileMan, game.worldMatrix, game.viewMatrix, game.projectionMatrix);
-            Console.WriteLine("bb " + game.GraphicsDevice.PresentationParameters.BackBufferWidth + "x" + game.GraphicsDevice.PresentationParameters.BackBufferHeight + " gs " + Quad.graphicsSize);
-            Color[] px = DrawScene.Render(game, () => mesh.Draw(game.graphics, game.camInfo));
-            Console.WriteLine("unbound " + DrawScene.Lit(game, px, c => c.R > 128));
-            q.Bind(j1);
-            px = DrawScene.Render(game, () => mesh.Draw(game.graphics, game.camInfo));
-            Console.WriteLine("bound " + DrawScene.Lit(game, px, c => c.R > 128));
-            j1.Pos = new Vector2(100, 100);
+            DrawScene.AssertAt(game, drawn(), new Vector2(100, 200), cam, 40, 20);
+        });
+    }
+
+    [Fact]
+    public void BoundQuadsKeepTheirPlaceWhenBoundAndTurnWithTheirJoints()
+    {
+        GameHost.Run(game =>
+        {
+            DrawScene scene = new DrawScene(game, Vector2.Zero);
+            scene.AddSkin("red", 20, 10, Color.Red);
+            scene.AddSkin("blue", 20, 10, Color.Blue);
+            CamInfo cam = new CamInfo();
+            // j1 is already turned and scaled when the quads are bound to it.
+            scene.j1.Angle = MathHelper.ToRadians(30);
+            scene.j1.Scale = new Vector2(2, 2);
             scene.Pose();
-            px = DrawScene.Render(game, () => mesh.Draw(game.graphics, game.camInfo));
-            Console.WriteLine("moved " + DrawScene.Lit(game, px, c => c.R > 128));
-            j1.Angle = MathHelper.PiOver2;
+            Mesh mesh = scene.Add(new Mesh("mesh"));
+            Quad one = scene.AddQuad(mesh, new Vector2(100, 50), "red");
+            Quad two = scene.AddQuad(mesh, new Vector2(100, -50), "blue");
+            Func<Func<Color, bool>, Rectangle> drawn = match => DrawScene.Box(game, DrawScene.Render(game, () => mesh.Draw(game.graphics, cam)), match);
+            drawn(DrawScene.Red);
+
+            one.Bind(scene.j1);
+            two.Bind(scene.j0, scene.j1);
+            DrawScene.AssertAt(game, drawn(DrawScene.Red), new Vector2(100, 50), cam, 20, 10);
+            DrawScene.AssertAt(game, drawn(DrawScene.Blue), new Vector2(100, -50), cam, 20, 10);
+
+            // A quarter turn more: the quad turns about j1.
+            scene.j1.Angle = MathHelper.ToRadians(120);
             scene.Pose();
-            px = DrawScene.Render(game, () => mesh.Draw(game.graphics, game.camInfo));
-            Console.WriteLine("turned " + DrawScene.Lit(game, px, c => c.R > 128));
-            j1.Scale = new Vector2(2, 2);
+            DrawScene.AssertAt(game, drawn(DrawScene.Red), new Vector2(50, 0), cam, 10, 20);
+
+            // j0 turned a quarter carries j1 to (0, 100); the quad on two joints follows the
+            // nearer one (j1) and turns with the first (j0).
+            scene.j0.Angle = MathHelper.PiOver2;
             scene.Pose();
-            px = DrawScene.Render(game, () => mesh.Draw(game.graphics, game.camInfo));
-            Console.WriteLine("scaled " + DrawScene.Lit(game, px, c => c.R > 128));
-            game.camInfo.Pos = new Vector2(10, 0);
-            px = DrawScene.Render(game, () => mesh.Draw(game.graphics, game.camInfo));
-            Console.WriteLine("cam " + DrawScene.Lit(game, px, c => c.R > 128));
-            game.camInfo.Pos = Vector2.Zero;
+            DrawScene.AssertAt(game, drawn(DrawScene.Blue), new Vector2(50, 100), cam, 10, 20);
+            DrawScene.AssertAt(game, drawn(DrawScene.Red), new Vector2(0, 50), cam, 20, 10);
+        });
+    }
+
+    [Fact]
+    public void RetexturedQuadsDrawTheNewPngAndAutoResizeKeepsTheirSize()
+    {
+        GameHost.Run(game =>
+        {
+            DrawScene scene = new DrawScene(game, Vector2.Zero);
+            string redPath = scene.AddSkin("red", 20, 10, Color.Red);
+            string bluePath = scene.AddSkin("blue", 40, 20, Color.Blue);
+            CamInfo cam = new CamInfo();
+            Mesh mesh = scene.Add(new Mesh("mesh"));
+            scene.AddQuad(mesh, new Vector2(-100, 0), "red");
+            scene.AddQuad(mesh, new Vector2(100, 0), "red");
+            Texture2D red = game.fileMan.LoadTexture(game.graphics, redPath, "red", null);
+            Texture2D blue = game.fileMan.LoadTexture(game.graphics, bluePath, "blue", null);
+
+            // Only the selected quad takes the new png at its own size.
+            mesh.QuadStart.Next.Selected = true;
+            Mesh.RecursiveSetTexturePath(mesh.QuadStart, game, "blue", 1, false, true, null);
+            Color[] px = DrawScene.Render(game, () => mesh.Draw(game.graphics, cam));
+            DrawScene.AssertAt(game, DrawScene.Box(game, px, DrawScene.Red), new Vector2(-100, 0), cam, 20, 10);
+            DrawScene.AssertAt(game, DrawScene.Box(game, px, DrawScene.Blue), new Vector2(100, 0), cam, 40, 20);
+            Assert.Equal(1, ((Quad)mesh.QuadStart.Next).TextureIndex);
+
+            // Swapping the red skin for the blue one: resized first, the quads keep 20 x 10.
+            bool changed = false;
+            Mesh.RecursiveAutoResizeQuad(mesh.QuadStart, scene, "blue", blue, "red", red, ref changed);
+            Mesh.RecursiveSetTexturePath(mesh.QuadStart, game, "blue", 1, false, false, null);
+            px = DrawScene.Render(game, () => mesh.Draw(game.graphics, cam));
+            Assert.True(changed);
+            DrawScene.AssertAt(game, DrawScene.Box(game, px, DrawScene.Blue), new Vector2(5, 0), cam, 230, 20);
+            Assert.Equal(Rectangle.Empty, DrawScene.Box(game, px, DrawScene.Red));
+        });
+    }
+
+    [Fact]
+    public void SavedMeshLoadsBoundToItsJointsAndDrawsTheSame()
+    {
+        GameHost.Run(game =>
+        {
+            DrawScene scene = new DrawScene(game, Vector2.Zero);
+            scene.AddSkin("red", 20, 10, Color.Red);
+            CamInfo cam = new CamInfo();
+            Mesh mesh = scene.Add(new Mesh("mesh"));
+            Quad one = scene.AddQuad(mesh, new Vector2(100, 50), "red");
+            Quad two = scene.AddQuad(mesh, new Vector2(-30, -40), "red");
+            Quad free = scene.AddQuad(mesh, new Vector2(-200, 0), "red");
+            free.Angle = 0.5f;
+            DrawScene.Render(game, () => mesh.Draw(game.graphics, cam));
+            one.Bind(scene.j1);
+            two.Bind(scene.j0, scene.j1);
+            Mesh.RecursiveSetBlendMode(mesh.QuadStart, Blend.One);
+
+            Mesh loaded = scene.Add(new Mesh("loaded"));
+            loaded.Load(scene.SaveAndRead(mesh), scene.fileVersion, null, null);
+            // An older file kept four vertex offsets per bound quad; only the first is used.
+            Mesh old = scene.Add(new Mesh("old"));
+            old.Load(scene.SaveAndRead(mesh, FourVertexOffsets), scene.fileVersion, null, null);
+
+            scene.j0.Angle = 0.3f;
+            scene.j1.Pos = new Vector2(80, 60);
+            scene.Pose();
+            Color[] want = DrawScene.Render(game, () => mesh.Draw(game.graphics, cam));
+            Assert.Equal(want, DrawScene.Render(game, () => loaded.Draw(game.graphics, cam)));
+            Assert.Equal(want, DrawScene.Render(game, () => old.Draw(game.graphics, cam)));
+            Quad q = loaded.QuadStart;
+            Assert.Equal(new[] { scene.j1, scene.j0, null }, new[] { q.BindJoint, q.Next.BindJoint, q.Next.Next.BindJoint });
+            Assert.Equal(scene.j1, q.Next.BindJointTwo);
+            Assert.All(new[] { q, (Quad)q.Next, (Quad)q.Next.Next }, x => Assert.Equal(Blend.One, x.BlendMode));
+        });
+    }
+
+    /// <summary>
+    /// Rewrites each bound quad's one vertex offset record as four, as older files stored them.
+    /// </summary>
+    static string FourVertexOffsets(string text)
+    {
+        var lines = text.Split('\n').ToList();
+        int count = int.Parse(lines[1]);
+        int at = 2;
+        for (int n = 0; n < count; n++)
+        {
+            // type, id, name, drawOn, expanded, texture, angle, pos, scale, tint, alpha, uvs, blend
+            at += 20;
+            bool bound = lines[at] != "-1";
+            at++;
+            if (bound)
+            {
+                lines[at] = "4";
+                var record = lines.GetRange(at + 1, 11);
+                for (int k = 0; k < 3; k++) lines.InsertRange(at + 12, record);
+                at += 1 + 4 * 11;
+            }
+            at++; // second joint
+        }
+        return string.Join("\n", lines);
+    }
+
+    [Fact]
+    public void CopiedMeshKeepsEveryQuadAndBindsToTheJointsOfItsOwnScene()
+    {
+        GameHost.Run(game =>
+        {
+            DrawScene scene = new DrawScene(game, Vector2.Zero);
+            scene.AddSkin("red", 20, 10, Color.Red);
+            CamInfo cam = new CamInfo();
+            Mesh mesh = scene.Add(new Mesh("mesh"));
+            scene.AddQuad(mesh, new Vector2(100, 50), "red").Bind(scene.j1);
+            scene.AddQuad(mesh, new Vector2(0, -50), "red").Bind(scene.j0);
+            Mesh loaded = scene.Add(new Mesh("loaded"));
+            loaded.Load(scene.SaveAndRead(mesh), scene.fileVersion, null, null);
+
+            // A second instance of the same art, its skeleton 200 to the left.
+            DrawScene other = new DrawScene(game, new Vector2(-200, 0));
+            other.AddSkin("red", 20, 10, Color.Red);
+            Mesh copy = other.Add(new Mesh("copy"));
+            copy.Copy(loaded, game.graphics, null, game.fileMan, game.worldMatrix, game.viewMatrix, game.projectionMatrix);
+
+            Assert.Equal(new[] { other.j1, other.j0 }, new[] { copy.QuadStart.BindJoint, copy.QuadStart.Next.BindJoint });
+            Color[] px = DrawScene.Render(game, () => copy.Draw(game.graphics, cam));
+            DrawScene.AssertAt(game, DrawScene.Box(game, px, DrawScene.Red), new Vector2(-150, 0), cam, 120, 110);
+            Mesh again = other.Add(new Mesh("again"));
+            again.Load(other.SaveAndRead(copy), other.fileVersion, null, null);
+            Assert.Equal(px, DrawScene.Render(game, () => again.Draw(game.graphics, cam)));
+        });
+    }
+
+    [Fact]
+    public void GatheredExtentsBoundTheDrawnQuads()
+    {
+        GameHost.Run(game =>
+        {
+            DrawScene scene = new DrawScene(game, Vector2.Zero);
+            scene.AddSkin("red", 20, 10, Color.Red);
+            CamInfo cam = new CamInfo();
+            Mesh mesh = scene.Add(new Mesh("mesh"));
             mesh.GatherExtents(game.graphics);
-            Console.WriteLine("extents " + mesh.Extents.min + " " + mesh.Extents.max + " r " + mesh.VertExtentRadius);
-            Quad q2 = mesh.AddQuad(new Vector2(-100, -50), game.graphics, "red", red, null, game.fileMan, game.worldMatrix, game.viewMatrix, game.projectionMatrix);
-            q2.Bind(j0, j1);
+            Assert.Equal(0f, mesh.VertExtentRadius);
+
+            scene.AddQuad(mesh, new Vector2(100, -50), "red").Bind(scene.j1);
+            scene.AddQuad(mesh, new Vector2(60, 40), "red").Angle = MathHelper.PiOver2;
+            scene.j1.Angle = MathHelper.PiOver2;
+            scene.j1.Scale = new Vector2(2, 2);
             scene.Pose();
             mesh.GatherExtents(game.graphics);
-            Console.WriteLine("extents2 " + mesh.Extents.min + " " + mesh.Extents.max + " r " + mesh.VertExtentRadius);
-            px = DrawScene.Render(game, () => mesh.Draw(game.graphics, game.camInfo));
-            Console.WriteLine("two " + DrawScene.Lit(game, px, c => c.R > 128));
-            string file = Path.Combine(scene.root, "mesh.art");
-            using (FileStream fs = File.Create(file)) mesh.Save(fs, scene.fileVersion);
-            Console.WriteLine(File.ReadAllText(file).Replace("\n", "|"));
-            Mesh m2 = new Mesh("m2");
-            scene.Child = m2;
-            ByteArray ba = game.GetDrawNodeByteArray();
-            ByteCounter.ReadByteArray(ba, new BinaryReader(File.OpenRead(file)), file);
-            try { m2.Load(ba, scene.fileVersion, null, null); } catch (Exception e) { Console.WriteLine("LOAD FAIL " + e); }
-            px = DrawScene.Render(game, () => m2.Draw(game.graphics, game.camInfo));
-            Console.WriteLine("loaded " + DrawScene.Lit(game, px, c => c.R > 128));
-            Mesh m3 = new Mesh("m3");
-            scene.Child = m3;
-            try { m3.Copy(mesh, game.graphics, null, game.fileMan, game.worldMatrix, game.viewMatrix, game.projectionMatrix); } catch (Exception e) { Console.WriteLine("COPY FAIL " + e); }
-            Console.WriteLine("copy start " + m3.QuadStart + " next " + m3.QuadStart?.Next + " child " + m3.QuadStart?.StartChild);
-            px = DrawScene.Render(game, () => m3.Draw(game.graphics, game.camInfo));
-            Console.WriteLine("copied " + DrawScene.Lit(game, px, c => c.R > 128));
+            Rectangle box = DrawScene.Box(game, DrawScene.Render(game, () => mesh.Draw(game.graphics, cam)), DrawScene.Red);
+            Vector2 size = mesh.Extents.max - mesh.Extents.min;
+            DrawScene.AssertAt(game, box, 0.5f * (mesh.Extents.min + mesh.Extents.max), cam, size.X, size.Y);
+            Assert.Equal(0.5f * size.Length(), mesh.VertExtentRadius, 3);
         });
     }
 }
