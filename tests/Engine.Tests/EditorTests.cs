@@ -130,11 +130,14 @@ public class EditorTests
             Assert.Same(f, a.StartChild);
             AssertBoxesMirror(scene);
 
-            // a middle child, the first child, then an insert beside the gap, then the last child
+            // a middle child, then an insert where it was, the first child, the last child
             b.Delete();
             AssertBoxesMirror(scene);
+            Joint k = new Joint(scene, Vector2.Zero, "k");
+            g.Insert(k);
+            AssertBoxesMirror(scene);
             f.Delete();
-            Assert.Same(g, a.StartChild);
+            Assert.Same(k, a.StartChild);
             AssertBoxesMirror(scene);
             Joint h = new Joint(scene, Vector2.Zero, "h");
             c.Insert(h);

@@ -5,9 +5,9 @@ using Microsoft.Xna.Framework;
 using Microsoft.Xna.Framework.Graphics;
 
 /// <summary>
-/// The smallest scene a game would write: a skeleton of two joints (j1 at (100, 0) under j0 at
-/// the origin), a skin list of pngs in its own folder, and FindJoint over the joints. Also the
-/// drawing and file helpers the sprite, text and camera tests share.
+/// The smallest scene a game would write: a skeleton of two joints (j1 100 to the right of its
+/// parent j0 at origin), a skin list of pngs in its own folder, and FindJoint over the joints.
+/// Also the drawing and file helpers the sprite, text and camera tests share.
 /// </summary>
 public class DrawScene : Scene
 {
