@@ -273,6 +273,7 @@ public class EditorTests
             Assert.Equal(3, called.Count);
         });
     }
+
     [Fact]
     public void OutlinerDrawsItsBoxesWithSelectedLighterAndHiddenNodesGrey()
     {
@@ -510,6 +511,7 @@ public class EditorTests
             Directory.Delete(Path.GetDirectoryName(png), true);
         });
     }
+
     [Fact]
     public void DebugDrawShowsSkeletonCollisionVerletQuadAndBBoxWhereTheCameraPutsThem()
     {
@@ -570,11 +572,6 @@ public class EditorTests
                     bbox.DebugDrawIgnoreCamera(bboxPos, game.debugDraw, Vector3.One);
                 });
                 Func<Vector2, bool> lit = p => Brightest(game, pixels, Around(WorldToWindow(game, p), 2)) > 0;
-                Func<Vector2, Color> at = p =>
-                {
-                    Point w = WorldToWindow(game, p);
-                    return pixels[w.Y * game.GraphicsDevice.PresentationParameters.BackBufferWidth + w.X];
-                };
 
                 // joints: a ring round each shown joint, none round the hidden one
                 float r = j0.DebugRenderScaleX(j0.drawInfo);
@@ -607,6 +604,7 @@ public class EditorTests
             }
         });
     }
+
     /// <summary>
     /// Picking goes through the editor's hook LowGame.MouseScreenPos, the mouse in the world; the
     /// base game's hook puts it at the world origin, so the shapes are placed about it.
