@@ -135,9 +135,9 @@ public class TextOneJoint : TextNode
             Vector2 drawRect = new Vector2(Math.Abs(HalfSizeX), Math.Abs(HalfSizeY));
             CollHit hit = new CollHit();
             // Hit box is the label's half size, absolute in case it is flipped, zoomed, tested
-            // against the mouse's position from the editor's hook.
+            // against the editor's mouse position, zoomed the same way.
             return CollHelp.RectRectHit(Pos * camInfo.Zoom, drawRect * camInfo.Zoom,
-                                        Angle, Editor.MouseScreenPos(), gameMouse.halfSize, 0, false, hit, 0);
+                                        Angle, Editor.MouseScreenPos() * camInfo.Zoom, gameMouse.halfSize, 0, false, hit, 0);
         }//if
         else
             return false;

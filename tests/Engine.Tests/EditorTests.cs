@@ -599,6 +599,7 @@ public class EditorTests
             }
             finally
             {
+                game.mouseWorldPos = Vector2.Zero;
                 game.camInfo.Pos = oldCamPos;
                 game.camInfo.Zoom = oldZoom;
             }
@@ -615,7 +616,6 @@ public class EditorTests
         GameHost.Run(game =>
         {
             Font(game);
-            Assert.Equal(Vector2.Zero, game.MouseScreenPos());
             Vector2 oldCamPos = game.camInfo.Pos;
             float oldZoom = game.camInfo.Zoom;
             GameMouse mouse = new GameMouse();
@@ -645,6 +645,7 @@ public class EditorTests
                 // plus the mouse's half size in pixels; the rest their shapes plus the mouse's.
                 Func<Vector2, float, float, Vector2, bool[]> touching = (camPos, zoom, angle, offset) =>
                 {
+                    offset += game.mouseWorldPos;
                     game.camInfo.Pos = camPos;
                     game.camInfo.Zoom = zoom;
                     joint.Pos = offset;
@@ -689,6 +690,10 @@ public class EditorTests
                 Assert.Equal(new[] { F, T, T, T, F }, touching(pan, 2, 0, new Vector2(40, 0)));
                 Assert.Equal(new[] { F, F, F, F, F }, touching(pan, 2, 0, new Vector2(-120, 90)));
                 Assert.Equal(new[] { T, T, T, T, T }, touching(pan, 0.5f, 0.3f, new Vector2(3, 0)));
+                // the mouse moved away from the origin finds the shapes under it there
+                game.mouseWorldPos = new Vector2(60, -30);
+                Assert.Equal(new[] { T, T, T, T, T }, touching(pan, 2, 0, Vector2.Zero));
+                Assert.Equal(new[] { F, F, F, F, F }, touching(pan, 2, 0, new Vector2(-120, 90)));
 
                 // hidden shapes are not picked
                 joint.DrawOn = false;
@@ -702,6 +707,7 @@ public class EditorTests
             }
             finally
             {
+                game.mouseWorldPos = Vector2.Zero;
                 game.camInfo.Pos = oldCamPos;
                 game.camInfo.Zoom = oldZoom;
                 Directory.Delete(Path.GetDirectoryName(png), true);

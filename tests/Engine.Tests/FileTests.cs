@@ -1,7 +1,5 @@
 using System;
-using System.Collections.Generic;
 using System.IO;
-using System.Runtime.CompilerServices;
 using System.Text;
 using Microsoft.Xna.Framework;
 using Microsoft.Xna.Framework.Graphics;
@@ -27,20 +25,6 @@ public class FileTests : IDisposable
         Directory.CreateDirectory(Path.GetDirectoryName(path));
         File.WriteAllText(path, text);
         return path;
-    }
-
-    /// <summary>
-    /// The editor is the library's caller; this one records what EasySaverEditor asks it to save.
-    /// It is made without running Game's constructor, which would open a second window and reset
-    /// LowGame's statics under the host's game.
-    /// </summary>
-    class SavingEditor : LowGame
-    {
-        public List<string> saved;
-        public override void SaveSceneOnly(string fnamePath)
-        {
-            saved.Add(fnamePath);
-        }
     }
 
     [Fact]
@@ -246,20 +230,20 @@ public class FileTests : IDisposable
     [Fact]
     public void EasySaverEditorSavesTheSceneAndNumberedCopies()
     {
-        SavingEditor editor = (SavingEditor)RuntimeHelpers.GetUninitializedObject(typeof(SavingEditor));
-        GC.SuppressFinalize(editor);
-        editor.saved = new List<string>();
-        editor.currentFileName = new TBox(Path.Combine(root, "walk__4.lev"), Vector2.Zero, Vector3.One, null, null);
-        editor.oldPressedKeys = new Keys[0];
-        editor.pressedKeys = new[] { Keys.S };
-        EasySaverEditor saver = new EasySaverEditor(editor, Keys.S);
         GameHost.Run(game =>
         {
+            TestGame editor = game;
+            editor.savedScenes.Clear();
+            editor.currentFileName = new TBox(Path.Combine(root, "walk__4.lev"), Vector2.Zero, Vector3.One, null, null);
+            editor.currentFileSet = false;
+            editor.oldPressedKeys = new Keys[0];
+            editor.pressedKeys = new[] { Keys.S };
+            EasySaverEditor saver = new EasySaverEditor(editor, Keys.S);
             try
             {
                 // Without a current file the press is seen and nothing is saved.
                 Assert.True(saver.Update());
-                Assert.Empty(editor.saved);
+                Assert.Empty(editor.savedScenes);
                 editor.currentFileSet = true;
                 Assert.True(saver.Update());
                 saver.UpdateIteration(editor.currentFileName.Text);
@@ -267,10 +251,11 @@ public class FileTests : IDisposable
                 Assert.True(saver.Update());
                 Assert.True(saver.Update());
                 Assert.Equal(new[] { Path.Combine(root, "walk__4.lev"), Path.Combine(root, "walk__5.lev"),
-                    Path.Combine(root, "walk__6.lev") }, editor.saved);
+                    Path.Combine(root, "walk__6.lev") }, editor.savedScenes);
             }
             finally
             {
+                editor.currentFileSet = false;
                 InputTests.HoldKeys();
             }
         });

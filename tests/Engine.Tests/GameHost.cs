@@ -1,9 +1,30 @@
 using System;
 using System.Collections.Concurrent;
+using System.Collections.Generic;
 using System.Threading;
 using Microsoft.Xna.Framework;
 
 [assembly: CollectionBehavior(DisableTestParallelization = true)]
+
+/// <summary>
+/// The editor's side of LowGame that tests stand in for: where its mouse points in the world, and
+/// the scenes it is asked to save.
+/// </summary>
+public class TestGame : LowGame
+{
+    public Vector2 mouseWorldPos = Vector2.Zero;
+    public List<string> savedScenes = new List<string>();
+
+    public override Vector2 MouseScreenPos()
+    {
+        return mouseWorldPos;
+    }
+
+    public override void SaveSceneOnly(string fnamePath)
+    {
+        savedScenes.Add(fnamePath);
+    }
+}
 
 /// <summary>
 /// One LowGame in a real MonoGame window for the whole test run, owned by one thread: its GL
@@ -11,7 +32,7 @@ using Microsoft.Xna.Framework;
 /// </summary>
 public static class GameHost
 {
-    static LowGame game;
+    static TestGame game;
     static readonly BlockingCollection<Action> work = new BlockingCollection<Action>();
 
     static GameHost()
@@ -31,7 +52,7 @@ public static class GameHost
     /// Runs body on the game's thread with the game made and one frame run, and rethrows what
     /// it throws.
     /// </summary>
-    public static void Run(Action<LowGame> body)
+    public static void Run(Action<TestGame> body)
     {
         Exception error = null;
         using (ManualResetEventSlim done = new ManualResetEventSlim())
@@ -42,7 +63,7 @@ public static class GameHost
                 {
                     if (game == null)
                     {
-                        game = new LowGame();
+                        game = new TestGame();
                         game.RunOneFrame();
                     }
                     body(game);
