@@ -117,6 +117,7 @@ public class CamInfo
         set { gameZoom = value; }
     }
 
+    private bool gameZoomLocked = false;
     private bool viewLocked = false;
     private bool viewLockedX = false;
     private bool viewLockedY = false;
@@ -168,10 +169,12 @@ public class CamInfo
     public void LockGameZoom(float newZoom)
     {
         GameZoom = newZoom;
+        gameZoomLocked = true;
     }
 
     public void UnlockGameZoom()
     {
+        gameZoomLocked = false;
     }
 
     public void ShakeStartSimple(Random rand, float newSpeed, float newDist, float newShakeTime)
@@ -470,9 +473,10 @@ public class CamInfo
 
             if (!frameTime.Paused)
             {
-                // The goal zoom is gameZoom raised to at least the global minimum and then to at
-                // least the level minimum.
-                float goalZoom = gameZoom;
+                // The goal zoom is the locked gameZoom, else this frame's zoomBase, raised to at
+                // least the global minimum and then to at least the level minimum.
+                float baseZoom = gameZoomLocked ? gameZoom : zoomBase;
+                float goalZoom = baseZoom;
 
                 if (goalZoom < CamInfo.gameZoomMin)
                 {
@@ -511,12 +515,12 @@ public class CamInfo
                     zoom = MathHelper.Lerp(zoom, goalZoom, zoomSpeedMod * zoomOutViewLerp);
                 }
 
-                // On the first unpaused frame, zoom jumps straight to gameZoom, skipping the lerp
+                // On the first unpaused frame, zoom jumps straight to that goal, skipping the lerp
                 // and ignoring the minimums.
                 if (firstGameZoom)
                 {
                     firstGameZoom = false;
-                    zoom = gameZoom;
+                    zoom = baseZoom;
                 }
 
                 if (!viewLocked)

@@ -76,11 +76,11 @@ public class GameMouse
     }
 
     /// <summary>
-    /// Window pixels moved since the last Update, +Y down.
+    /// Pixels moved since the last Update, +Y up as in MouseScreenPos.
     /// </summary>
     public Vector2 PosDiff()
     {
-        return pos - oldPos;
+        return new Vector2(pos.X - oldPos.X, oldPos.Y - pos.Y);
     }
 
     /// <summary>

@@ -177,6 +177,8 @@ public class LowGame : Game
     public static void SpriteBatchBegin()
     {
         spriteBatch.Begin(SpriteSortMode.Deferred, BlendState.NonPremultiplied);
+        // The batch starts in plain alpha blending, a quad's default blend.
+        Quad.staticBlendMode = Blend.InverseSourceAlpha;
     }
 
     /// <summary>

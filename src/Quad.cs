@@ -396,11 +396,11 @@ public class Quad : AnimNode
                     {
                         CollHit collHit = new CollHit();
                         Vector2 screenPos = Editor.MouseScreenPos() ;
-                        Vector2 realSize = scale * new Vector2(sourceRect.Width / 2, sourceRect.Height / 2);
+                        Vector2 realSize = camInfo.Zoom * scale * new Vector2(sourceRect.Width / 2, sourceRect.Height / 2);
                         // The hit box centre is the first pre-camera vertex moved by the rotated
-                        // half extent (x, -y). The mouse position is multiplied by zoom so it
-                        // lands in the same space. sourceRect sizes are halved with integer
-                        // division, so odd sizes lose half a pixel.
+                        // half extent (x, -y). The half extent and the mouse position are
+                        // multiplied by zoom so they land in the same space. sourceRect sizes are
+                        // halved with integer division, so odd sizes lose half a pixel.
                         return CollHelp.RectRectHit( preCamDrawVertPos[0] + MathHelp.RotateVector(new Vector2(realSize.X, -realSize.Y), angle), realSize, angle, screenPos * camInfo.Zoom,
                                                     gameMouse.halfSize, 0, false, collHit, LowGame.editorThreadIndex);
                     }
@@ -762,9 +762,13 @@ public class Quad : AnimNode
 
         public static void SetStaticBlendMode(Blend checkBlend, GraphicsDeviceManager graphics)
         {
+            // The sprite batch restarts with the blend as its destination and source alpha as
+            // its source, so the default InverseSourceAlpha is plain alpha blending.
             if (staticBlendMode != checkBlend)
             {
                 staticBlendMode = checkBlend;
+                LowGame.spriteBatch.End();
+                LowGame.spriteBatch.Begin(SpriteSortMode.Deferred, new BlendState { ColorSourceBlend = Blend.SourceAlpha, AlphaSourceBlend = Blend.SourceAlpha, ColorDestinationBlend = checkBlend, AlphaDestinationBlend = checkBlend });
             }
         }
 
@@ -805,12 +809,9 @@ public class Quad : AnimNode
                 }
 
                 // Reset Blend
-                if (staticBlendMode != blendMode)
-                {
-                    // The static texture and blend are updated after the flush check, so the
-                    // comparison above still sees the previous quad's state.
-                    staticBlendMode = blendMode;
-                }
+                // The static texture and blend are updated after the flush check, so the
+                // comparison above still sees the previous quad's state.
+                SetStaticBlendMode(blendMode, graphics);
 
 
 
@@ -844,7 +845,11 @@ public class Quad : AnimNode
                         offset = new Vector2(0, this.sourceRect.Height);
                     }
 
-                    LowGame.spriteBatch.Draw(texture, spritePos, sourceRect, new Color(useTint.X, useTint.Y, useTint.Z, useAlpha), spriteAngle, offset, useScale, spriteHorizFlip, 0);
+                    // A quad whose texture failed to load draws nothing.
+                    if (texture != null)
+                    {
+                        LowGame.spriteBatch.Draw(texture, spritePos, sourceRect, new Color(useTint.X, useTint.Y, useTint.Z, useAlpha), spriteAngle, offset, useScale, spriteHorizFlip, 0);
+                    }
 
                 SetEffectPassOn(graphics);
             }

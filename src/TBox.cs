@@ -277,11 +277,13 @@ public class TBox
             }
             if (child != null)
             {
+                // Children opened by this click are not laid out yet; they take clicks next time.
+                bool expanded = Expanded;
                 if (Expander != null && expander.Update(gameMouse))
                 {
                     clicked = true;
                 }
-                if (Expanded && child.Update(gameMouse))
+                if (expanded && child.Update(gameMouse))
                 {
                     clicked = true;
                 }

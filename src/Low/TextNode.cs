@@ -112,7 +112,8 @@ namespace Low
         }
 
         /// <summary>
-        /// Fuller copy used for game instances: transform, id, bind joint ids, text and font.
+        /// Fuller copy used for game instances: transform, id, bind joint ids, text, font, tint,
+        /// alpha and blend mode.
         /// </summary>
         public void GameCopy(AnimNode node)
         {
@@ -131,6 +132,10 @@ namespace Low
             // The text is measured as it is set, and again by FontIndex if the font changes.
             this.MainText = realNode.MainText;
             FontIndex = realNode.FontIndex;
+            // The combined values, as Load reads them, since Rebind takes the joint's back out.
+            this.tint = realNode.Tint;
+            this.alpha = realNode.Alpha;
+            this.blendMode = realNode.blendMode;
         }
 
         public void AddToPos(Vector2 addVec)

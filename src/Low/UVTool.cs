@@ -211,15 +211,11 @@ namespace Low
                 //rotate correctly depending on current angle
                 uvAngle += r;
 
-                // The corners are rebuilt from the absolute half extent turned by the new total
-                // angle, so a flip made earlier is replaced by whatever orientation the angle
-                // gives.
-                Vector2 rad = new Vector2(Math.Abs(half.X), Math.Abs(half.Y));
-                // uvMin is placed opposite uvMax, half a turn around the center. For example, with
-                // the center at (0.5,0.5), a half extent of (0.25,0.25) and an angle of 90
-                // degrees, uvMax becomes (0.25,0.75) and uvMin becomes (0.75,0.25).
-                uvMin = MathHelp.RotateVector(rad, uvAngle + (float)Math.PI) + position;
-                uvMax = MathHelp.RotateVector(rad, uvAngle) + position;
+                // Both corners turn a quarter about the center, so a flip made earlier is kept.
+                // For example, with the center at (0.5,0.5), a half extent of (0.25,0.25) and an
+                // angle of 90 degrees, uvMax becomes (0.25,0.75) and uvMin becomes (0.75,0.25).
+                uvMin = MathHelp.RotateVector(uvMin - position, r) + position;
+                uvMax = MathHelp.RotateVector(uvMax - position, r) + position;
 
 
                 return true; //we affected the change

@@ -130,6 +130,31 @@ public class CameraTests
     }
 
     [Fact]
+    public void LockedGameZoomHoldsUntilUnlockedThenZoomHeadsToTheFramesZoomBase()
+    {
+        CamInfo cam = new CamInfo();
+        FrameTime time = Time();
+        cam.LockGameZoom(0.6f);
+        for (int i = 0; i < 300; i++)
+        {
+            Frame(cam, time, Vector2.Zero);
+        }
+        Assert.Equal(0.6f, cam.Zoom, 3);
+        cam.UnlockGameZoom();
+        for (int i = 0; i < 300; i++)
+        {
+            cam.SetZoomBase(1.0f);
+            Frame(cam, time, Vector2.Zero);
+        }
+        Assert.Equal(1.0f, cam.Zoom, 3);
+        for (int i = 0; i < 300; i++)
+        {
+            Frame(cam, time, Vector2.Zero);
+        }
+        Assert.Equal(CamInfo.gameZoomBase, cam.Zoom, 3);
+    }
+
+    [Fact]
     public void ShakeStaysWithinItsShrinkingDistanceAndEndsWhereTheViewIs()
     {
         CamInfo cam = new CamInfo();

@@ -275,6 +275,27 @@ public class EditorTests
     }
 
     [Fact]
+    public void TheClickThatOpensABoxLeavesItsChildrenUntilTheyAreLaidOut()
+    {
+        GameHost.Run(game =>
+        {
+            BitmapFont font = Font(game);
+            Scene scene = new Scene(game, "s");
+            Skeleton skel = new Skeleton("a skeleton with a long name");
+            scene.Child = skel;
+            GameMouse mouse = new GameMouse();
+            // the scene's "+" lies where its unplaced child's box would be, at the corner
+            Click(mouse, new Vector2(font.MeasureString("s") + 10, 5));
+            Assert.True(scene.nodeBox.Update(mouse));
+            Assert.True(scene.nodeBox.Expander.ON);
+            Assert.False(skel.nodeBox.ON);
+            Click(mouse, new Vector2(19, 1.5f * (font.LineHeight + 7)));
+            Assert.True(scene.nodeBox.Update(mouse));
+            Assert.True(skel.nodeBox.ON);
+        });
+    }
+
+    [Fact]
     public void OutlinerDrawsItsBoxesWithSelectedLighterAndHiddenNodesGrey()
     {
         GameHost.Run(game =>
@@ -467,6 +488,12 @@ public class EditorTests
             Assert.Equal(MathHelper.PiOver2, tool.uvAngle, 5);
             Assert.True(press(Keys.Down));
             Assert.Equal(0, tool.uvAngle, 5);
+            // a region that is not square keeps its shape: Right then Down gives back the start
+            tool.uvMin = new Vector2(0.2f, 0.2f);
+            tool.uvMax = new Vector2(0.6f, 0.4f);
+            press(Keys.Right);
+            press(Keys.Down);
+            Assert.True(Vector2.Distance(new Vector2(0.2f, 0.2f), tool.uvMin) + Vector2.Distance(new Vector2(0.6f, 0.4f), tool.uvMax) < 1e-5f, tool.uvMin + " " + tool.uvMax);
             Assert.False(accept);
             Assert.True(press(Keys.Enter));
             Assert.True(accept);
@@ -478,6 +505,10 @@ public class EditorTests
             mouse.Update(MouseAt(new Vector2(200, 100), left: true));
             Assert.True(tool.UpdateInput(mouse, true, ref accept));
             Assert.Equal(0.1f, tool.uvMin.X, 5);
+            // dragged down, v grows, as the preview draws it
+            mouse.Update(MouseAt(new Vector2(200, 130), left: true));
+            Assert.True(tool.UpdateInput(mouse, true, ref accept));
+            Assert.Equal(0.03f, tool.uvMin.Y, 5);
             mouse.Update(MouseAt(new Vector2(0, 100), right: true));
             Assert.True(tool.UpdateInput(mouse, true, ref accept));
             Assert.Equal(0.8f, tool.uvMax.X, 5);
@@ -690,6 +721,9 @@ public class EditorTests
                 Assert.Equal(new[] { F, T, T, T, F }, touching(pan, 2, 0, new Vector2(40, 0)));
                 Assert.Equal(new[] { F, F, F, F, F }, touching(pan, 2, 0, new Vector2(-120, 90)));
                 Assert.Equal(new[] { T, T, T, T, T }, touching(pan, 0.5f, 0.3f, new Vector2(3, 0)));
+                // a quad just inside its drawn edge at zoom 1.6, just outside at 0.7
+                Assert.True(touching(pan, 1.6f, 0, new Vector2(-30, 0))[4]);
+                Assert.False(touching(pan, 0.7f, 0, new Vector2(-40, 0))[4]);
                 // the mouse moved away from the origin finds the shapes under it there
                 game.mouseWorldPos = new Vector2(60, -30);
                 Assert.Equal(new[] { T, T, T, T, T }, touching(pan, 2, 0, Vector2.Zero));

@@ -354,4 +354,27 @@ public class SpriteTests
             Assert.Equal(0.5f * size.Length(), mesh.VertExtentRadius, 3);
         });
     }
+
+    [Fact]
+    public void QuadsDrawWithTheirBlendModeAndOneWithoutATextureDrawsNothing()
+    {
+        GameHost.Run(game =>
+        {
+            DrawScene scene = new DrawScene(game, Vector2.Zero);
+            scene.AddSkin("green", 20, 10, Color.Lime);
+            Mesh mesh = scene.Add(new Mesh("mesh"));
+            // both added, so a frame starts in the blend the last one ended in
+            scene.AddQuad(mesh, new Vector2(-50, 0), "missing").BlendMode = Blend.One;
+            scene.AddQuad(mesh, Vector2.Zero, "green").BlendMode = Blend.One;
+            CamInfo cam = new CamInfo();
+            int w = game.GraphicsDevice.PresentationParameters.BackBufferWidth;
+            Point at = TBox.PosToScreen(game.graphics, Vector2.Zero, cam.Pos, cam.Zoom).ToPoint();
+            // added onto red, in one frame and the next
+            for (int i = 0; i < 2; i++)
+            {
+                Color[] px = DrawScene.Render(game, () => { game.GraphicsDevice.Clear(Color.Red); mesh.Draw(game.graphics, cam); });
+                Assert.Equal(Color.Yellow, px[at.Y * w + at.X]);
+            }
+        });
+    }
 }

@@ -4,8 +4,8 @@ using Microsoft.Xna.Framework;
 public class TextTests
 {
     /// <summary>
-    /// The shipped font in slot 0, and a group holding "IIII" at (100, 50) bound to j1 and an
-    /// unbound label at (-150, -60).
+    /// The shipped font in slot 0, and a group holding a green "IIII" at (100, 50) bound to j1
+    /// and an unbound label at (-150, -60).
     /// </summary>
     static TextGroup Labels(LowGame game, DrawScene scene)
     {
@@ -16,6 +16,7 @@ public class TextTests
         TextGroup group = scene.Add(new TextGroup("text"));
         TextNode label = group.AddTextNode(new Vector2(100, 50));
         label.MainText = "IIII";
+        label.Tint = new Vector3(0, 1, 0);
         label.Bind(scene.j1);
         group.AddTextNode(new Vector2(-150, -60)).MainText = "free label";
         return group;
@@ -96,8 +97,11 @@ public class TextTests
             Assert.Equal("free label", ((TextNode)copy.TextStart.Next).MainText);
             Assert.Equal(loaded.TextStart.HalfSize, copy.TextStart.HalfSize);
             Rectangle was = DrawScene.Box(game, source, DrawScene.Lit);
-            Rectangle box = DrawScene.Box(game, DrawScene.Render(game, () => copy.TextStart.Draw(game.graphics, cam)), DrawScene.Lit);
+            Color[] copied = DrawScene.Render(game, () => copy.TextStart.Draw(game.graphics, cam));
+            Rectangle box = DrawScene.Box(game, copied, DrawScene.Lit);
             Assert.Equal(new Rectangle(was.X - 200, was.Y, was.Width, was.Height), box);
+            // in its source's green
+            Assert.Equal(box, DrawScene.Box(game, copied, c => c.G > 100 && c.R < 50 && c.B < 50));
             TextGroup again = other.Add(new TextGroup("again"));
             again.Load(other.SaveAndRead(copy), other.fileVersion, null, null);
             Assert.Equal(DrawScene.Render(game, () => copy.Draw(game.graphics, cam)), DrawScene.Render(game, () => again.Draw(game.graphics, cam)));
