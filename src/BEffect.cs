@@ -93,9 +93,7 @@ public class BEffect
             useTexture = whiteTexture;
         }
 
-        Viewport viewport = device.Viewport;
-        Vector2 centre = (pos + camOfs) * zoom;
-        Vector2 screenPos = new Vector2(0.5f * viewport.Width + centre.X, 0.5f * viewport.Height - centre.Y);
+        Vector2 screenPos = TBox.PosToScreen(graphics, pos, camOfs, zoom);
         Vector2 drawScale = new Vector2(2 * Math.Abs(halfSize.X) * zoom / useTexture.Width,
             2 * Math.Abs(halfSize.Y) * zoom / useTexture.Height);
         Vector2 origin = new Vector2(0.5f * useTexture.Width, 0.5f * useTexture.Height);

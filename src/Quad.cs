@@ -1,4 +1,5 @@
 using System;
+using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using Microsoft.Xna.Framework;
@@ -22,6 +23,7 @@ public class Quad : AnimNode
     public static float staticDepthY = 1f;
     public string fileName = string.Empty;
     public static Blend staticBlendMode = Blend.Zero;
+    static Dictionary<Blend, BlendState> blendStates = new Dictionary<Blend, BlendState>();
     public static Texture staticTexture = null;
     protected static Vector3 staticTint = Vector3.One;
     protected static float staticAlpha = -1f;
@@ -763,12 +765,18 @@ public class Quad : AnimNode
         public static void SetStaticBlendMode(Blend checkBlend, GraphicsDeviceManager graphics)
         {
             // The sprite batch restarts with the blend as its destination and source alpha as
-            // its source, so the default InverseSourceAlpha is plain alpha blending.
+            // its source, so the default InverseSourceAlpha is plain alpha blending. One state
+            // is made per blend and kept.
             if (staticBlendMode != checkBlend)
             {
                 staticBlendMode = checkBlend;
+                if (!blendStates.TryGetValue(checkBlend, out BlendState state))
+                {
+                    state = new BlendState { ColorSourceBlend = Blend.SourceAlpha, AlphaSourceBlend = Blend.SourceAlpha, ColorDestinationBlend = checkBlend, AlphaDestinationBlend = checkBlend };
+                    blendStates[checkBlend] = state;
+                }
                 LowGame.spriteBatch.End();
-                LowGame.spriteBatch.Begin(SpriteSortMode.Deferred, new BlendState { ColorSourceBlend = Blend.SourceAlpha, AlphaSourceBlend = Blend.SourceAlpha, ColorDestinationBlend = checkBlend, AlphaDestinationBlend = checkBlend });
+                LowGame.spriteBatch.Begin(SpriteSortMode.Deferred, state);
             }
         }
 
