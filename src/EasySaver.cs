@@ -36,15 +36,16 @@ public class EasySaver
                     string filename = Path.GetFileName(saveStr);
                     string filenameNoExt = Path.GetFileNameWithoutExtension(saveStr);
                     string newPath = Path.GetFullPath(saveStr);
-                    string newPathOnly = newPath.Replace(filename, "");
+                    string newPathOnly = newPath.Substring(0, newPath.Length - filename.Length);
 
                     // Later copies replace the existing "__N" suffix, so "walk__3" becomes
-                    // "walk__4".
+                    // "walk__4". Only a trailing mark with a positive number is taken off.
                     if (iteration > 1)
                     {
-                        int markStart = filenameNoExt.IndexOf(iterationMark);
+                        int markStart = filenameNoExt.LastIndexOf(iterationMark);
                         int markFinish = filenameNoExt.Length;
-                        if (markStart > -1)
+                        int markNum;
+                        if (markStart > -1 && int.TryParse(filenameNoExt.Substring(markStart + iterationMark.Length), out markNum) && markNum > 0)
                         {
                             filenameNoExt = filenameNoExt.Remove(markStart, markFinish - markStart);
                         }
@@ -68,7 +69,7 @@ public class EasySaver
     {
         string filenameNoExt = Path.GetFileNameWithoutExtension(pathName);
         iteration = 1;
-        int markStart = filenameNoExt.IndexOf(iterationMark);
+        int markStart = filenameNoExt.LastIndexOf(iterationMark);
         if (markStart > -1)
         {
             string iterationNumStr = filenameNoExt.Substring(markStart);

@@ -38,16 +38,16 @@ public class EasySaverEditor
                     string newPath = Path.GetFullPath(editor.currentFileName.Text);
                     // Strips the file name from the full path to leave the folder, with its
                     // trailing separator.
-                    string newPathOnly = newPath.Replace(filename, "");
+                    string newPathOnly = newPath.Substring(0, newPath.Length - filename.Length);
 
-                    // On later copies, everything from the first "__" to the end of the name is
-                    // dropped before the new number is added. For example, "walk__3" becomes
-                    // "walk__4".
+                    // On later copies, a trailing "__N" with a positive number is dropped before
+                    // the new number is added. For example, "walk__3" becomes "walk__4".
                     if (iteration > 1)
                     {
-                        int markStart = filenameNoExt.IndexOf(iterationMark);
+                        int markStart = filenameNoExt.LastIndexOf(iterationMark);
                         int markFinish = filenameNoExt.Length;
-                        if (markStart > -1)
+                        int markNum;
+                        if (markStart > -1 && int.TryParse(filenameNoExt.Substring(markStart + iterationMark.Length), out markNum) && markNum > 0)
                         {
                             filenameNoExt = filenameNoExt.Remove(markStart, markFinish - markStart);
                         }
@@ -76,7 +76,7 @@ public class EasySaverEditor
     {
         string filenameNoExt = Path.GetFileNameWithoutExtension(pathName);
         iteration = 1;
-        int markStart = filenameNoExt.IndexOf(iterationMark);
+        int markStart = filenameNoExt.LastIndexOf(iterationMark);
         if (markStart > -1)
         {
             string iterationNumStr = filenameNoExt.Substring(markStart);

@@ -428,17 +428,19 @@ namespace Low
                         using (FileStream fs = File.OpenRead(newFilePath))
                         {
                             // The placeholder is replaced by the texture read from disk, with its
-                            // real size.
+                            // real size, and then disposed.
+                            Texture2D placeholder = textures[filesIndex];
                             textures[filesIndex] = Texture2D.FromStream(graphics.GraphicsDevice, fs);
+                            placeholder.Dispose();
                         }
                     }
 
                     textureHash.namesList[filesIndex] = partialPathName;
                     textureHash.currentIndex++;
 
-                    // After the last slot is used this assert fires, even though the texture just
-                    // loaded is still returned.
-                    ASSERT(textureHash.currentIndex < textureHash.maxEntries,
+                    // Filling the last slot is allowed and its texture is returned; only later
+                    // loads are refused below.
+                    ASSERT(textureHash.currentIndex <= textureHash.maxEntries,
                         "Allocate more texture space in FileMan.");
                     if (printLoads == true)
                     {

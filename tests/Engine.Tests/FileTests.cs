@@ -94,6 +94,12 @@ public class FileTests : IDisposable
             Assert.False(fileMan.TextureHashNearLimit());
             fileMan.LoadTexture(game.graphics, fileMan.GetFullTextureFileName("tree"), "tree", null);
             Assert.True(fileMan.TextureHashNearLimit());
+
+            // The load that fills the last slot still returns its texture; the next one is refused.
+            fileMan.textureMax = 1;
+            fileMan.InterLevelReset();
+            Assert.Equal(4, fileMan.LoadTexture(game.graphics, fileMan.GetFullTextureFileName("rock"), "rock", null).Width);
+            Assert.Null(fileMan.LoadTexture(game.graphics, fileMan.GetFullTextureFileName("tree"), "tree", null));
         });
     }
 
