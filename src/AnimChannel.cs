@@ -160,18 +160,22 @@ public class AnimChannel
 
     /// <summary>
     /// Sets a smooth tangent for one value type on one key, using its neighbouring keys. On a
-    /// looping clip the missing neighbour wraps to the other end of the list.
+    /// looping clip the missing neighbour wraps to the other end of the list, placed one loop away
+    /// as in BlendInfo.
     /// </summary>
     public void LevelTangent(AnimChannelNode checkNode, JointSpaceInfo.InfoType infoType)
     {
         AnimChannelNode prevTan = checkNode.Prev;
         AnimChannelNode nextTan = checkNode.Next;
+        float prevShift = 0;
+        float nextShift = 0;
         if (prevTan == null && parentList.OwnerClip.Looping)
         {
             // Does not wrap when that would make both neighbours the same key.
             if(nextTan == null || (nextTan.FrameNum != nodeTail.FrameNum))
             {
                 prevTan = nodeTail;
+                prevShift = -(parentList.OwnerClip.FrameEnd - 1);
             }
         }
         if (nextTan == null && parentList.OwnerClip.Looping)
@@ -179,6 +183,7 @@ public class AnimChannel
             if (prevTan == null || (prevTan.FrameNum != nodeHead.FrameNum))
             {
                 nextTan = nodeHead;
+                nextShift = parentList.OwnerClip.FrameEnd - 1;
             }
         }
 
@@ -187,7 +192,7 @@ public class AnimChannel
         {
             tan = Vector2.Zero;
             CalcTan(prevTan.NodeInfo.GetValue(infoType), nextTan.NodeInfo.GetValue(infoType),
-                    prevTan.FrameNum, nextTan.FrameNum, ref tan.X, ref tan.Y);
+                    prevTan.FrameNum + prevShift, nextTan.FrameNum + nextShift, ref tan.X, ref tan.Y);
             // Halving makes the tangent span half the gap between the neighbours.
             tan *= 0.500f;
             checkNode.tangentInX.SetValueNoScale(infoType, tan.X);
@@ -199,7 +204,7 @@ public class AnimChannel
         {
             tan = Vector2.Zero;
             CalcTan(prevTan.NodeInfo.GetValue(infoType), checkNode.NodeInfo.GetValue(infoType),
-                            prevTan.FrameNum, checkNode.FrameNum, ref tan.X, ref tan.Y);
+                            prevTan.FrameNum + prevShift, checkNode.FrameNum, ref tan.X, ref tan.Y);
             tan *= 0.500f;
             checkNode.tangentInX.SetValueNoScale(infoType, tan.X);
             checkNode.tangentInY.SetValue(infoType, tan.Y);
@@ -208,7 +213,7 @@ public class AnimChannel
         {
             tan = Vector2.Zero;
             CalcTan(checkNode.NodeInfo.GetValue(infoType), nextTan.NodeInfo.GetValue(infoType),
-                            checkNode.FrameNum, nextTan.FrameNum, ref tan.X, ref tan.Y);
+                            checkNode.FrameNum, nextTan.FrameNum + nextShift, ref tan.X, ref tan.Y);
             tan *= 0.500f;
             checkNode.tangentOutX.SetValueNoScale(infoType, tan.X);
             checkNode.tangentOutY.SetValue(infoType, tan.Y);
@@ -301,6 +306,10 @@ public class AnimChannel
                 }
             }
         }
+        else
+        {
+            checkNode = null;
+        }
 
         if (checkNode != null)
         {
@@ -328,7 +337,7 @@ public class AnimChannel
                 {
                     return checkNode.FrameNum;
                 }
-                // Before the first key, PREVIOUS wraps to the last key.
+                // From the first key, PREVIOUS wraps to the last key.
                 checkNode = nodeHead;
                 while (checkNode.Next != null)
                 {

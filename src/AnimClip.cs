@@ -143,8 +143,8 @@ public class AnimClip
             RecursiveBuildTree(ref newList, null, oldList, originalList, refPose.JointStart, false);
         }
 
-        // With no reference pose or no joints, channelList becomes null. The trim and normalize
-        // methods would then fail on their first call.
+        // With no reference pose or no joints, channelList becomes null, and the trim and normalize
+        // methods have no channels to change.
         channelList = newList;
     }
 
@@ -164,7 +164,10 @@ public class AnimClip
 
     public void TrimFrames(float newStart, float newEnd)
     {
-        RecursiveTrimFrames(channelList, newStart, newEnd);
+        if (channelList != null)
+        {
+            RecursiveTrimFrames(channelList, newStart, newEnd);
+        }
     }
 
     private void RecursiveNormalizeFrameBounds(AnimChannelList animList, int frameDifference)
@@ -192,7 +195,10 @@ public class AnimClip
         FrameStart = 1;
         FrameEnd = frameSize + FrameStart;
 
-        RecursiveNormalizeFrameBounds(channelList, difference);
+        if (channelList != null)
+        {
+            RecursiveNormalizeFrameBounds(channelList, difference);
+        }
     }
 
     public void Save(System.IO.FileStream fs, Skeleton useSkel)

@@ -546,7 +546,7 @@ public class AnimNode
     {
         if (node != null)
         {
-            if (node.Selected || node.nodeBox.ON)
+            if (node.Selected || (LowGame.allowTBoxes && node.nodeBox.ON))
             {
                 retNode = node;
             }
@@ -576,7 +576,10 @@ public class AnimNode
             if (node.Selected && !node.JustSelected)
             {
                 node.Selected = false;
-                node.nodeBox.ON = false;
+                if (LowGame.allowTBoxes)
+                {
+                    node.nodeBox.ON = false;
+                }
             }
             if (node.startChild != null)
             {
@@ -1211,12 +1214,9 @@ public class AnimNode
         return ReadInt(sr);
     }
 
-    /// <summary>
-    /// This goes through ReadInt, so the value is limited to the int range.
-    /// </summary>
     static public long ReadLongInternational(BinaryReader sr)
     {
-        return ReadInt(sr);
+        return ReadLong(sr);
     }
 
     static public bool ReadBoolInternational(BinaryReader sr)

@@ -115,16 +115,16 @@ namespace SpriteSystem
         /// </summary>
         public void SubInfo(JointSpaceInfo jInfo)
         {
-            // Steps: translate, then rotate by the negated angle, then divide by scale. For
+            // Steps: translate, then divide by scale, then rotate by the negated angle. For
             // example, with jInfo pos (10,0), angle 0 and scale (2,2), a Pos of (14,6) becomes
             // (2,3). AddInfo undoes the position steps in reverse order.
             Vector2 translationDiff = Pos - jInfo.pos;
-            this.Pos = MathHelp.RotateVector(translationDiff, -jInfo.angle);
 
             if (jInfo.scale != Vector2.Zero)
             {
-                this.Pos = this.Pos / jInfo.scale;
+                translationDiff = translationDiff / jInfo.scale;
             }
+            this.Pos = MathHelp.RotateVector(translationDiff, -jInfo.angle);
             this.Angle -= jInfo.angle;
             this.Scale = this.Scale / jInfo.scale;
             this.Tint = this.Tint - jInfo.tint;
@@ -143,20 +143,20 @@ namespace SpriteSystem
             Pos = translationDiff + jInfo.pos;
 
             this.Angle = this.Angle + jInfo.angle;
-            this.Scale = this.Scale + jInfo.scale;
+            this.Scale = this.Scale * jInfo.scale;
             this.Tint = this.Tint + jInfo.tint;
             this.Alpha = this.Alpha + jInfo.alpha;
         }
 
         /// <summary>
-        /// Offsets are added component by component. There is no rotation or scaling of the
-        /// position.
+        /// Offsets are added component by component, and scale is multiplied as in AddInfo. There is
+        /// no rotation or scaling of the position.
         /// </summary>
         public void AddInfoNoTransform(JointSpaceInfo jInfo)
         {
             this.Pos = this.Pos + jInfo.pos;
             this.Angle = this.Angle + jInfo.angle;
-            this.Scale = this.Scale + jInfo.scale;
+            this.Scale = this.Scale * jInfo.scale;
             this.Tint = this.Tint + jInfo.tint;
             this.Alpha = this.Alpha + jInfo.alpha;
         }

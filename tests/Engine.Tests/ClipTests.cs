@@ -135,6 +135,13 @@ public class ClipTests
                 }
                 edited.CalcTangents(1);
                 fresh.CalcTangents(1);
+                if (looping)
+                {
+                    // The end keys' neighbours wrap one loop (29 frames) away: 20 - 29 before
+                    // frame 1, and 1 + 29 after frame 20.
+                    Assert.Equal(9.5f, fresh.ChannelHead.NodeHead.tangentOutX.pos.X, 3);
+                    Assert.Equal(10f, fresh.ChannelHead.NodeTail.tangentInX.pos.X, 3);
+                }
                 edited.AddNewInfo(changed, Key(after[Array.IndexOf(frames, changed)]));
                 edited.CalcTangents(changed);
                 foreach (float f in new[] { 3f, 7f, 13f, 17f, 25f })

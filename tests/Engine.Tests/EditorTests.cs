@@ -157,6 +157,21 @@ public class EditorTests
             Assert.Same(g, i.Parent);
             AssertBoxesMirror(scene);
             AssertRowsFollowTree(game, scene);
+
+            // Without outliner boxes (a game, not the editor) a selection a frame old is cleared.
+            LowGame.allowTBoxes = false;
+            try
+            {
+                Joint n = new Joint(scene, Vector2.Zero, "n");
+                n.Selected = true;
+                n.Update(null, null, null);
+                AnimNode.RecursiveClearOldSelected(n);
+                Assert.False(n.Selected);
+            }
+            finally
+            {
+                LowGame.allowTBoxes = true;
+            }
         });
     }
 

@@ -133,6 +133,16 @@ public class SkeletonTests
             scene.skel.UpdateTreeEditor(0f, 0f, LowGame.editorThreadIndex);
             Joint child = Add(scene, root, new Vector2(12, 9), "child");
             Near(new Vector2(12, 9), child.DrawPos);
+
+            // Its world pose taken through the root's pose gives its local pose, and back again.
+            Vector2 local = child.Pos;
+            child.SetToWorldSpace();
+            child.SubInfo(root.drawInfo);
+            Near(local, child.Pos);
+            Near(Vector2.One, child.Scale);
+            child.AddInfo(root.drawInfo);
+            Near(new Vector2(12, 9), child.Pos);
+            Near(new Vector2(2f, 0.5f), child.Scale);
         });
     }
 
