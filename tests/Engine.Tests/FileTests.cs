@@ -155,6 +155,8 @@ public class FileTests : IDisposable
         Assert.Equal("first", AnimNode.ReadString(ByteCounter.byteArray));
         Assert.Equal("second", AnimNode.ReadString(ByteCounter.byteArray));
         File.Delete(path);
+        // A long past the int range reads whole through the international reader too.
+        Assert.Equal(5000000000L, AnimNode.ReadLongInternational(new BinaryReader(new MemoryStream(Encoding.UTF8.GetBytes("5000000000\n")))));
     }
 
     [Fact]
