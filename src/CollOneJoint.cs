@@ -4,8 +4,8 @@ using Microsoft.Xna.Framework.Content;
 using Microsoft.Xna.Framework.Graphics;
 
 /// <summary>
-/// Collision shape that follows a single joint's position and rotation. Unlike CollTwoJoint, it
-/// ignores the joint's scale.
+/// Collision shape that follows a single joint's position and rotation. Unlike CollTwoJoint, its
+/// offset ignores the joint's scale; its size follows it, as CollNode's Scale getter does.
 /// </summary>
 public class CollOneJoint : CollNode
 {
@@ -57,8 +57,8 @@ public class CollOneJoint : CollNode
     }
 
     /// <summary>
-    /// Moves the current position into joint-local space so binding keeps the shape in place. Scale
-    /// is left untouched.
+    /// Moves the current position, angle and scale into joint-local space so binding keeps the
+    /// shape in place.
     /// </summary>
     public override void Bind(Joint newJoint)
     {
@@ -68,6 +68,12 @@ public class CollOneJoint : CollNode
         pos = MathHelp.RotateVector(jointPos, -bindJoint.drawInfo.angle);
 
         angle -= bindJoint.drawInfo.angle;
+        scale /= bindJoint.drawInfo.scale;
+    }
+
+    public override void Rebind(Joint newJoint, Scene parentScene)
+    {
+        BindJoint = newJoint;
     }
 
     #region bind and draw stuff
@@ -104,13 +110,13 @@ public class CollOneJoint : CollNode
     }
 
     /// <summary>
-    /// Bakes the world position and angle before unbinding. Scale needs no baking because it was
-    /// never joint-relative here.
+    /// Bakes the world position, angle and scale before unbinding.
     /// </summary>
     public override void Unbind()
     {
         pos = Pos;
         angle = Angle;
+        scale = Scale;
         BindJoint = null;
     }
 
@@ -185,7 +191,7 @@ public class CollOneJoint : CollNode
                 // is divided by zoom.
                 Vector2 diff = Pos - Editor.MouseScreenPos();
                 float len = diff.Length();
-                if (len < HalfSizeX + gameMouse.halfSize.X / camInfo.Zoom)
+                if (len < System.Math.Abs(HalfSizeX) + gameMouse.halfSize.X / camInfo.Zoom)
                     return true;
                 else
                     return false;

@@ -204,7 +204,15 @@ public class CollTwoJoint : CollNode
         jointPos /= newJoint.drawInfo.scale;
         this.pos = MathHelp.RotateVector(jointPos, -bindJoint.drawInfo.angle);
 
-        angle -= bindJoint.drawInfo.angle;
+        // The Angle getter reverses the local angle under an odd number of flipped axes.
+        if ((bindJoint.drawInfo.scale.X < 0) ^ (bindJoint.drawInfo.scale.Y < 0))
+        {
+            angle = (float)Math.PI - angle - bindJoint.drawInfo.angle;
+        }
+        else
+        {
+            angle -= bindJoint.drawInfo.angle;
+        }
         scale /= bindJoint.drawInfo.scale;
     }
 
@@ -214,19 +222,41 @@ public class CollTwoJoint : CollNode
     }
 
     /// <summary>
-    /// Uses the joint-to-joint angle instead of the first joint's own angle, matching the Pos and
-    /// Angle getters for the two-joint case.
+    /// Uses the joint-to-joint angle instead of the first joint's own angle, adjusted for flipped
+    /// axes as the Pos and Angle getters do for the two-joint case.
     /// </summary>
     public override void Bind(Joint newJoint, Joint newJointTwo)
     {
         BindJoint = newJoint;
         BindJointTwo = newJointTwo;
 
+        float newAngle = BindTwoAngle();
+        if (bindJoint.drawInfo.scale.X < 0 && bindJoint.drawInfo.scale.Y < 0)
+        {
+            newAngle += (float)Math.PI;
+        }
+        else if (bindJoint.drawInfo.scale.X < 0)
+        {
+            newAngle = (-newAngle + (float)Math.PI);
+        }
+        else if (bindJoint.drawInfo.scale.Y < 0)
+        {
+            newAngle = (-newAngle);
+        }
+
         Vector2 jointPos = this.pos - bindJoint.drawInfo.pos;
         jointPos /= newJoint.drawInfo.scale;
-        this.pos = MathHelp.RotateVector(jointPos, -BindTwoAngle());
+        this.pos = MathHelp.RotateVector(jointPos, -newAngle);
 
-        angle -= BindTwoAngle();
+        // The Angle getter reverses the local angle under an odd number of flipped axes.
+        if ((bindJoint.drawInfo.scale.X < 0) ^ (bindJoint.drawInfo.scale.Y < 0))
+        {
+            angle = (float)Math.PI - angle + BindTwoAngle();
+        }
+        else
+        {
+            angle -= BindTwoAngle();
+        }
         scale /= bindJoint.drawInfo.scale;
     }
 
@@ -388,7 +418,7 @@ public class CollTwoJoint : CollNode
                 float len = diff.Length();
                 // Circle hit test in world units: the mouse's half size in pixels is divided by
                 // zoom.
-                if (len < HalfSizeX + gameMouse.halfSize.X / camInfo.Zoom)
+                if (len < Radius + gameMouse.halfSize.X / camInfo.Zoom)
                     return true;
                 else
                     return false;

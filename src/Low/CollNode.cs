@@ -287,9 +287,12 @@ namespace Low
             Vector2 halfSize = this.HalfSize;
             float selfSize = halfSize.Length();
             float rad = len - 0.5f * selfSize;
-            // If the node sits exactly on the joint, the direction has zero length and normalising
-            // it gives NaN.
-            connectDir.Normalize();
+            // If the node sits exactly on the joint, the direction has zero length and is left
+            // zero (normalising it would give NaN), so both are drawn on the joint.
+            if (len > 0)
+            {
+                connectDir.Normalize();
+            }
             connectDir = rad * connectDir;
 
             ddraw.DrawLine(connectDir + connectNode.drawInfo.pos, connectNode.drawInfo.pos, drawColor);

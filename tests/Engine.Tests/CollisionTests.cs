@@ -244,6 +244,25 @@ public class CollisionTests
             Assert.True(rect.RectColl(new Vector2(80, 0), new Vector2(2, 2), 0.5f, false, hit = new CollHit(), 0));
             Assert.False(rect.RectColl(new Vector2(120, 0), new Vector2(2, 2), 0, false, hit = new CollHit(), 0));
             Assert.True(rect.LineColl(new Vector2(80, -20), new Vector2(80, 20), false, hit = new CollHit()));
+
+            // Bound while a is flipped or scaled, shapes stay as drawn: a turned rectangle on a
+            // and b, one on a alone, and an older one-joint shape of half size 50.
+            foreach (Vector2 flip in new[] { new Vector2(-1, 1), new Vector2(-1, -1), new Vector2(2, 2) })
+            {
+                a.Scale = flip;
+                scene.skel.UpdateTreeEditor(0, 0, 0);
+                CollNode two = Shape(group, new Vector2(150, 30), CollNode.Style.RECTANGLE, Vector2.One);
+                CollNode one = Shape(group, new Vector2(60, 20), CollNode.Style.RECTANGLE, Vector2.One);
+                CollNode old = new CollOneJoint(new Vector2(60, 20), "old");
+                two.Angle = one.Angle = 0.3f;
+                two.Bind(a, b);
+                one.Bind(a);
+                old.Bind(a);
+                Near(new Vector2(150, 30), two.Pos);
+                Assert.Equal(0.3f, two.Angle, 4);
+                Assert.Equal(0.3f, one.Angle, 4);
+                Near(new Vector2(50, 50), old.HalfSize);
+            }
         });
     }
 
@@ -277,6 +296,9 @@ public class CollisionTests
             CollNode rect = Shape(group, new Vector2(120, 0), CollNode.Style.RECTANGLE, new Vector2(0.1f, 0.1f));
             CollNode circle = Shape(group, new Vector2(200, 10), CollNode.Style.CIRCLE, new Vector2(0.1f, 0.1f));
             CollNode line = Shape(group, new Vector2(-50, -50), CollNode.Style.LINE, new Vector2(0.5f, 0));
+            CollNode old = new CollOneJoint(new Vector2(120, 0), "old");
+            line.SetNextDirect(old);
+            old.Bind(a);
             rect.Bind(a);
             circle.Bind(a, b);
             rect.HitFlags = CollNode.ALL_ENV;
@@ -303,14 +325,15 @@ public class CollisionTests
             foreach (CollGroup g in new[] { loaded, copy })
             {
                 List<CollNode> shapes = Shapes(g);
-                Assert.Equal(3, shapes.Count);
-                Assert.Equal(new[] { CollNode.Style.RECTANGLE, CollNode.Style.CIRCLE, CollNode.Style.LINE },
+                Assert.Equal(4, shapes.Count);
+                Assert.Equal(new[] { CollNode.Style.RECTANGLE, CollNode.Style.CIRCLE, CollNode.Style.LINE, CollNode.Style.RECTANGLE },
                     shapes.ConvertAll(n => n.CollStyle));
                 Assert.Equal(CollNode.ALL_ENV, shapes[0].HitFlags);
                 Assert.Equal(CollNode.ALL_HERO, shapes[1].HitFlags);
                 Assert.Equal(CollNode.HitMaterialEnum.WATER, shapes[2].HitMaterial);
                 Assert.Same(a, shapes[0].BindJoint);
                 Assert.Same(b, shapes[1].BindJointTwo);
+                Assert.Same(a, shapes[3].BindJoint);
                 Assert.True(shapes[0].LineColl(new Vector2(90, 20), new Vector2(110, 20), false, new CollHit()));
                 Assert.True(shapes[1].CircleColl(new Vector2(90, 100), 1, false, new CollHit()));
                 Assert.True(shapes[2].LineColl(new Vector2(-40, -60), new Vector2(-40, -40), false, new CollHit()));

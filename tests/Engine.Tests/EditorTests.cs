@@ -728,6 +728,9 @@ public class EditorTests
                 game.mouseWorldPos = new Vector2(60, -30);
                 Assert.Equal(new[] { T, T, T, T, T }, touching(pan, 2, 0, Vector2.Zero));
                 Assert.Equal(new[] { F, F, F, F, F }, touching(pan, 2, 0, new Vector2(-120, 90)));
+                // circles mirrored (negative scale, as under a flipped joint) are found as well
+                circle.Scale = oneCircle.Scale = new Vector2(-1, 1);
+                Assert.True(touching(pan, 2, 0, new Vector2(40, 0))[1]);
 
                 // hidden shapes are not picked
                 joint.DrawOn = false;
