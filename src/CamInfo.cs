@@ -251,8 +251,8 @@ public class CamInfo
 
     public void Save(System.IO.FileStream fs)
     {
-        AnimNode.AddTextLine(fs, Pos.X.ToString());
-        AnimNode.AddTextLine(fs, Pos.Y.ToString());
+        AnimNode.AddTextLine(fs, pos.X.ToString());
+        AnimNode.AddTextLine(fs, pos.Y.ToString());
         AnimNode.AddTextLine(fs, Zoom.ToString());
     }
 

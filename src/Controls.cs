@@ -366,8 +366,8 @@ public class Controls
     }
 
     /// <summary>
-    /// Keyboard triggers are digital, either 0 or 1. The sticks are left untouched, so they keep
-    /// whatever they last held.
+    /// Keyboard triggers are digital, either 0 or 1. The mouse drives the left stick; the right
+    /// stick has no keyboard source and reads zero.
     /// </summary>
     public void Set(KeyboardControls kcontrols, int facingDirX, GraphicsDeviceManager graphics)
     {
@@ -392,6 +392,10 @@ public class Controls
         leftTrigger = kstate.IsKeyDown(kcontrols.keyLeftTrigger) ? 1.0f : 0.0f;
 
         dPad.Set(kcontrols.dpad);
+
+        leftStick.Set(mstate, facingDirX, graphics);
+
+        rightStick.Zero();
     }
 
     public void StopVibration()

@@ -213,6 +213,7 @@ public class FrameTime
         superSlowMoActive = false;
         slowMoDebugActive = false;
         speedMod = 1f;
+        debugSpeedMod = 1f;
     }
 
     /// <summary>

@@ -210,9 +210,8 @@ public class LowGame : Game
 
         base.Update(gameTime);
 
-        // Milliseconds is only the 0..999 component of the total time, not the total elapsed
-        // milliseconds, so this value wraps every second.
-        currentTimeMs = gameTime.TotalGameTime.Milliseconds;
+        // The whole elapsed time in milliseconds, not only the 0..999 part of it.
+        currentTimeMs = (int)gameTime.TotalGameTime.TotalMilliseconds;
     }
 
     #region fonts

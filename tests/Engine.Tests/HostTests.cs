@@ -1,5 +1,6 @@
 using System;
 using System.IO;
+using System.Reflection;
 using Microsoft.Xna.Framework;
 using Microsoft.Xna.Framework.Input;
 
@@ -17,6 +18,10 @@ public class HostTests
             Assert.True(LowGame.fonts[before].MeasureString("Low") > 0);
             Assert.NotNull(LowGame.spriteBatch);
             Assert.NotNull(game.debugDraw);
+            // The stored time is the whole time run, past the first second.
+            typeof(LowGame).GetMethod("Update", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(game,
+                new object[] { new GameTime(TimeSpan.FromMilliseconds(2500), TimeSpan.FromMilliseconds(16)) });
+            Assert.Equal(2500, LowGame.currentTimeMs);
         });
     }
 

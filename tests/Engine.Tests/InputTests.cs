@@ -67,9 +67,12 @@ public class InputTests
             {
                 Controls c = new Controls();
                 Controls old = new Controls();
+                c.Set(Pad(new Vector2(0.6f, 0.8f), 0f, new GamePadDPad()));
                 HoldKeys(Keys.Space, Keys.R, Keys.F, Keys.Left, Keys.Right, Keys.Up);
                 c.Set(map, 1, game.graphics);
                 Assert.True(c.UsesKeyboardControls);
+                // The mouse, its button up, drives the left stick: the pad's old stick is gone.
+                Assert.Equal(0f, c.LeftStick.Mag);
                 Assert.Equal(ButtonState.Pressed, c.ButtonA);
                 Assert.Equal(ButtonState.Released, c.ButtonStart);
                 Assert.Equal(ButtonState.Pressed, c.ButtonLeftStick);
