@@ -623,14 +623,15 @@ public class VerletNode : AnimNode
     void FlipPoint(int index, float dir)
     {
         // The point is reflected across the line through its neighbours, so the chain flips sides
-        // and its lengths are kept. This divides by both lengths, so coincident points give NaN.
+        // and its lengths are kept. This divides by the neighbours' distance, so coincident
+        // neighbours give NaN.
         Vector2 chainVector = pointList[index + 1] - pointList[index - 1];
         float chainSegment = chainVector.Length();
 
         Vector2 offsetVector = pointList[index] - pointList[index - 1];
         float totalSegment = offsetVector.Length();
         float dot = Vector2.Dot(offsetVector, chainVector);
-        dot /= chainSegment * totalSegment;
+        dot /= chainSegment * chainSegment;
         Vector2 newCommonPoint = new Vector2((chainVector.X * dot) + pointList[index - 1].X, (chainVector.Y * dot) + pointList[index - 1].Y);
         Vector2 flippedVector = newCommonPoint - pointList[index];
         pointList[index] = flippedVector + newCommonPoint;
@@ -644,7 +645,7 @@ public class VerletNode : AnimNode
         float totalSegment = offsetVector.Length();
         float dot = Vector2.Dot(offsetVector, axis);
         // The axis is expected to be unit length, since chainSegment is fixed at 1.
-        dot /= chainSegment * totalSegment;
+        dot /= chainSegment * chainSegment;
         Vector2 newCommonPoint = new Vector2((axis.X * dot) + pointList[0].X, (axis.Y * dot) + pointList[0].Y);
         Vector2 flippedVector = newCommonPoint - pointList[index];
         pointList[index] = flippedVector + newCommonPoint;
@@ -978,8 +979,8 @@ public class VerletNode : AnimNode
                     }
                     else
                     {
-                        rotateAngle = angleLimitMin[i]
-                            - actualNewTotal;
+                        rotateAngle = scale * (angleLimitMin[i]
+                            - actualNewTotal);
                     }
 
                     //sometimes, you can cloud this up pretty bad if the anchor is being hit with a hammmer while

@@ -106,6 +106,45 @@ public class VerletTests
                     Assert.InRange(Bend(rope, 1), 1.95f, 2.55f);
                 }
             }
+
+            // Turning the bent rope to face back mirrors its points and keeps its lengths.
+            float[] lengths = new float[3];
+            for (int i = 0; i < 3; i++)
+            {
+                lengths[i] = Vector2.Distance(rope.GetPointPos(i), rope.GetPointPos(i + 1));
+            }
+            Vector2 point1 = rope.GetPointPos(1);
+            rope.SetFacingDir(-1);
+            Assert.True(Vector2.Distance(point1, rope.GetPointPos(1)) > 1f);
+            for (int i = 0; i < 3; i++)
+            {
+                Assert.Equal(lengths[i], Vector2.Distance(rope.GetPointPos(i), rope.GetPointPos(i + 1)), 2);
+            }
+        });
+    }
+
+    [Fact]
+    public void ARopeFacingBackBetweenTwoAnchorsKeepsItsMinimumBend()
+    {
+        GameHost.Run(game =>
+        {
+            SkelScene scene;
+            Joint[] r;
+            VerletNode rope = Rope(game, out scene, out r);
+            Joint hand = SkeletonTests.Add(scene, scene.skel.JointStart, new Vector2(30, 0), "hand");
+            rope.Bind(r[0], scene.skel.JointStart, null, r[3], hand, null);
+            rope.gravVec = Vector2.Zero;
+            rope.facingDirTotal = -1;
+            r[1].VerletAngleSign = 1;
+            r[1].VerletAngleMin = 2.0f;
+            r[1].VerletAngleMax = 3.5f;
+            // The hand comes back toward the body, folding the rope at point 1 down to its limit.
+            for (int frame = 0; frame < 15; frame++)
+            {
+                hand.Pos = new Vector2(30 - frame, 0.5f * frame);
+                Run(scene.skel, 1);
+                Assert.True(Bend(rope, 1) > 1.95f, "frame " + frame + ": " + Bend(rope, 1));
+            }
         });
     }
 
