@@ -629,7 +629,6 @@ public class VerletNode : AnimNode
         float chainSegment = chainVector.Length();
 
         Vector2 offsetVector = pointList[index] - pointList[index - 1];
-        float totalSegment = offsetVector.Length();
         float dot = Vector2.Dot(offsetVector, chainVector);
         dot /= chainSegment * chainSegment;
         Vector2 newCommonPoint = new Vector2((chainVector.X * dot) + pointList[index - 1].X, (chainVector.Y * dot) + pointList[index - 1].Y);
@@ -642,7 +641,6 @@ public class VerletNode : AnimNode
     {
         float chainSegment = 1;
         Vector2 offsetVector = pointList[index] - pointList[0];
-        float totalSegment = offsetVector.Length();
         float dot = Vector2.Dot(offsetVector, axis);
         // The axis is expected to be unit length, since chainSegment is fixed at 1.
         dot /= chainSegment * chainSegment;
