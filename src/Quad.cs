@@ -52,7 +52,7 @@ public class Quad : AnimNode
     protected JointSpaceInfo[] vertOffset; // Position of the world / screen verts in Joint space. IE their position offset from the Joint.
     static private float quadBindDrawLen = 0.5f;
     static private float quadBindDrawSize = 3f;
-    static protected Vector3[] setVertsUse = new Vector3[(int)VERT_ORDER.MAX];
+    static protected Vector3[] setVertsUse = new Vector3[4]; // The four corners of a dynamic quad; sprite quads use only the first.
 
           public Quad(Scene newDrawNode, Vector2 startPos, string nodeName, GraphicsDeviceManager graphics, string newFileName, string loadFilePathName, ContentManager contentMan, FileMan fileMan, Matrix worldMatrix, Matrix viewMatrix, Matrix projectionMatrix)
               : base(nodeName)
@@ -166,10 +166,10 @@ public class Quad : AnimNode
                     if (bindJoint != null)
                     {
                         Vector2 mult;
-                        // When bound, scale is the component-wise sum of the local scale and the
-                        // joint's draw scale, not a product. The setter below ignores writes while
-                        // a joint is bound.
-                        Vector2.Add(ref scale, ref bindJoint.drawInfo.scale, out mult);
+                        // When bound, scale is the component-wise product of the local scale and
+                        // the joint's draw scale, as DebugDrawScale gives. The setter below ignores
+                        // writes while a joint is bound.
+                        Vector2.Multiply(ref scale, ref bindJoint.drawInfo.scale, out mult);
                         return mult;
                     }
                     else
@@ -602,16 +602,17 @@ public class Quad : AnimNode
                 // shift applied here can differ from camInfo.Pos.
                 ofsPos = AnimNode.DepthMod(ofsPos, staticDepth, staticDepthY);
 
-            for (int i = 0; i < (int)VERT_ORDER.MAX; i++)
+            for (int i = 0; i < setVertsUse.Length; i++)
             {
-                // This copy runs before setVertsUse is rewritten below, so preCamDrawVertPos
-                // receives whatever the previous call left in the shared static array.
-                preCamDrawVertPos[i].X = setVertsUse[i].X;
-                preCamDrawVertPos[i].Y = setVertsUse[i].Y;
-
                 setVertsUse[i].X = startVerts[i].X + ofsPos.X;
                 setVertsUse[i].Y = startVerts[i].Y + ofsPos.Y;
                 setVertsUse[i] = ScaleVerts(setVertsUse[i], ofsPos, zoom);
+            }
+
+            for (int i = 0; i < (int)VERT_ORDER.MAX; i++)
+            {
+                // Zoomed but before the camera offset, as SetVerts keeps them.
+                preCamDrawVertPos[i] = zoom * startVerts[i];
 
                 drawVertPos[i].X = setVertsUse[i].X;
                 drawVertPos[i].Y = setVertsUse[i].Y;
@@ -627,10 +628,10 @@ public class Quad : AnimNode
             uint green = (uint)(baseTint.Y * (float)0xFF);
             uint blue = (uint)(baseTint.Z * (float)0xFF);
             uint alpha = (uint)(useAlpha * (float)0xFF);
-            // Packs the clamped bytes as alpha in bits 24-31, red 16-23, green 8-15 and blue 0-7.
-            // Example: tint (1, 0.5, 0) with alpha 1 gives 255, 127, 0, 255 and packed value
-            // 0xFF7F0000; the 127 comes from truncating 127.5.
-            uint packedValue = (alpha << 24) | (red << 16) | (green << 8) | blue;
+            // Packs the clamped bytes as Color keeps them: alpha in bits 24-31, blue 16-23, green
+            // 8-15 and red 0-7. Example: tint (1, 0.5, 0) with alpha 1 gives 255, 127, 0, 255 and
+            // packed value 0xFF007FFF; the 127 comes from truncating 127.5.
+            uint packedValue = (alpha << 24) | (blue << 16) | (green << 8) | red;
 
 
             // Each call appends six vertices, two triangles, starting at the shared vertexIndex.
@@ -650,18 +651,19 @@ public class Quad : AnimNode
             quadVertices[vertexIndex].Color.PackedValue = packedValue;
             vertexIndex++;
 
+            // The second triangle gives corners 1 and 2 the same texture places as the first.
             quadVertices[vertexIndex].Position = setVertsUse[1];
-            quadVertices[vertexIndex].TextureCoordinate = new Vector2(uvMin.X, uvMax.Y);
+            quadVertices[vertexIndex].TextureCoordinate = new Vector2(uvMax.X, uvMin.Y);
             quadVertices[vertexIndex].Color.PackedValue = packedValue;
             vertexIndex++;
 
             quadVertices[vertexIndex].Position = setVertsUse[2];
-            quadVertices[vertexIndex].TextureCoordinate = new Vector2(uvMax.X, uvMax.Y);
+            quadVertices[vertexIndex].TextureCoordinate = new Vector2(uvMin.X, uvMax.Y);
             quadVertices[vertexIndex].Color.PackedValue = packedValue;
             vertexIndex++;
 
             quadVertices[vertexIndex].Position = setVertsUse[3];
-            quadVertices[vertexIndex].TextureCoordinate = new Vector2(uvMax.X, uvMin.Y);
+            quadVertices[vertexIndex].TextureCoordinate = new Vector2(uvMax.X, uvMax.Y);
             quadVertices[vertexIndex].Color.PackedValue = packedValue;
             vertexIndex++;
         }
@@ -889,7 +891,7 @@ public class Quad : AnimNode
             if (staticTexture != newTexture) { staticTexture = newTexture; AssignEffectTexture(newTexture); }
 
             // Reset Blend
-            if (staticBlendMode != newBlendMode) { staticBlendMode = newBlendMode; }
+            SetStaticBlendMode(newBlendMode, graphics);
 
             // New Verts Check
             SetVertsDynamics(fourPoints, useTint, useAlpha, camInfo.Pos, camInfo.Zoom);

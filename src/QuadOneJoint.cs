@@ -70,8 +70,9 @@ public class QuadOneJoint : Quad
         Vector2 vertOfs = pos - bindJoint.drawInfo.pos;
         pos = MathHelp.RotateVector(vertOfs, -bindJoint.drawInfo.angle);
         angle = angle - bindJoint.drawInfo.angle;
-        // Scale is stored as a difference from the joint's, not a ratio as in TextOneJoint.
-        scale = scale - bindJoint.drawInfo.scale;
+        // Scale is stored as a ratio to the joint's, as in TextOneJoint, since Scale multiplies
+        // the joint's back in.
+        scale = scale / bindJoint.drawInfo.scale;
     }//Bind
 
     public override void DuplicateBind(AnimNode source, Joint oldJoint)
@@ -146,19 +147,19 @@ public class QuadOneJoint : Quad
     {
         //Make sure we are a power of two
         int powerTest = checkSize;
-        // Halves until 2 or less; any odd step means the size is not a power of two and powerTest
-        // is set to 0.
-        while (powerTest > 2)
+        // Halves down to 1; an odd value on the way means the size is not a power of two and
+        // powerTest is set to 0.
+        while (powerTest > 1)
         {
-            powerTest /= 2;
             if ((powerTest & 1) == 1)
             {
                 powerTest = 0;
                 break;
             }//if
+            powerTest /= 2;
         }//while
 
-        // Only exact powers of 4 and above reach 1 here; 2 stays 2 and so is scaled as 2 / 16.
+        // Only exact powers of two, 1 included, reach 1 here.
         if (powerTest == 1)
         {
             //Perfect!

@@ -346,10 +346,10 @@ public class QuadTwoJoint : Quad
             bool foundVert = false;
             for (int i = 0; i < 1; ++i)
             {
-                if (foundVert == false && vertOffset[i].joint == bindJoint && bindJoint != null)
+                if (foundVert == false && vertOffset[i].joint != null)
                 {
                     // Turns the relative offset back into a world position before the joint links
-                    // are dropped.
+                    // are dropped, from whichever of the two joints the vertex follows.
                     pos = vertOffset[i].pos + vertOffset[i].joint.drawInfo.pos;
                     foundVert = true;
                 }//if

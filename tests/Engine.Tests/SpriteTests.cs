@@ -163,6 +163,7 @@ public class SpriteTests
             scene.j1.Scale = new Vector2(2, 2);
             scene.Pose();
             DrawScene.AssertAt(game, drawn(), new Vector2(100, 200), cam, 40, 20);
+            Assert.Equal(new Vector2(20, 10), quad.HalfSize);
         });
     }
 
@@ -189,6 +190,10 @@ public class SpriteTests
             two.Bind(scene.j0, scene.j1);
             DrawScene.AssertAt(game, drawn(DrawScene.Red), new Vector2(100, 50), cam, 20, 10);
             DrawScene.AssertAt(game, drawn(DrawScene.Blue), new Vector2(100, -50), cam, 20, 10);
+            // Unbound, the quad on two joints stays where it was, then is bound again.
+            two.Unbind();
+            DrawScene.AssertAt(game, drawn(DrawScene.Blue), new Vector2(100, -50), cam, 20, 10);
+            two.Bind(scene.j0, scene.j1);
 
             // A quarter turn more: the quad turns about j1.
             scene.j1.Angle = MathHelper.ToRadians(120);
@@ -353,6 +358,52 @@ public class SpriteTests
             DrawScene.AssertAt(game, box, 0.5f * (mesh.Extents.min + mesh.Extents.max), cam, size.X, size.Y);
             Assert.Equal(0.5f * size.Length(), mesh.VertExtentRadius, 3);
         });
+    }
+
+    /// <summary>
+    /// The last quad's six vertices in the array that quads fill.
+    /// </summary>
+    class Filled : Quad
+    {
+        Filled() : base(null, Vector2.Zero, null, null, null, null, null, null, Matrix.Identity, Matrix.Identity, Matrix.Identity) { }
+        public static VertexPositionColorTexture Vertex(int i) { return quadVertices[vertexIndex - 6 + i]; }
+    }
+
+    [Fact]
+    public void DynamicQuadsFillTheirCornersInTheirTintAndArePickedWhereDrawn()
+    {
+        GameHost.Run(game =>
+        {
+            DrawScene scene = new DrawScene(game, Vector2.Zero);
+            scene.AddSkin("red", 20, 10, Color.Red);
+            Mesh mesh = scene.Add(new Mesh("mesh"));
+            Quad a = scene.AddQuad(mesh, Vector2.Zero, "red");
+            Quad b = scene.AddQuad(mesh, Vector2.Zero, "red");
+            CamInfo cam = new CamInfo();
+            // top-left, top-right, bottom-left and bottom-right corners of 20 x 10 about c
+            Func<Vector2, Vector2[]> corners = c => new[] { c + new Vector2(-10, 5), c + new Vector2(10, 5), c + new Vector2(-10, -5), c + new Vector2(10, -5) };
+            DrawScene.Render(game, () =>
+            {
+                a.DrawDynamics(corners(new Vector2(100, 50)), Vector3.One, 1, null, Blend.InverseSourceAlpha, game.graphics, cam);
+                b.DrawDynamics(corners(Vector2.Zero), new Vector3(1, 0.5f, 0), 1, null, Blend.InverseSourceAlpha, game.graphics, cam);
+            });
+            Assert.Equal(new Color(255, 127, 0, 255), Filled.Vertex(0).Color);
+            // the two triangles share corners 1 and 2
+            Assert.Equal(Filled.Vertex(2).TextureCoordinate, Filled.Vertex(3).TextureCoordinate);
+            Assert.Equal(Filled.Vertex(1).TextureCoordinate, Filled.Vertex(4).TextureCoordinate);
+            // the mouse at the origin is over b only
+            Assert.Equal(new[] { false, true }, new[] { a.MouseTouching(new GameMouse(), cam), b.MouseTouching(new GameMouse(), cam) });
+        });
+    }
+
+    [Fact]
+    public void IntelScaleKeepsPowersOfTwoAndPadsOtherSizes()
+    {
+        float[] scales = { 1, 1, 1 };
+        QuadOneJoint.FindIntelScale(ref scales[0], 64);
+        QuadOneJoint.FindIntelScale(ref scales[1], 2);
+        QuadOneJoint.FindIntelScale(ref scales[2], 100);
+        Assert.Equal(new[] { 1f, 1f, 0.78125f }, scales);
     }
 
     [Fact]
