@@ -67,8 +67,8 @@ public class TextOneJoint : TextNode
 
         //Make our vertex position relative to the joint
 
-        Vector2 vertOfs = pos - bindJoint.drawInfo.pos;
-        // Inverse of the Pos getter: undo the joint angle here, then divide scale below, so the
+        Vector2 vertOfs = (pos - bindJoint.drawInfo.pos) / bindJoint.drawInfo.scale;
+        // Inverse of the Pos getter: undo the joint scale above and the joint angle here, so the
         // label keeps its on-screen place at bind time.
         pos = MathHelp.RotateVector(vertOfs, -bindJoint.drawInfo.angle);
         angle = angle - bindJoint.drawInfo.angle;

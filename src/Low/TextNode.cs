@@ -434,7 +434,7 @@ namespace Low
             AddTextLine(fs, this.id.ToString());
 
             AddTextLine(fs, this.nodeBox.Text);
-            AddTextLine(fs, this.DrawOn.ToString());
+            AddTextLine(fs, this.drawOn.ToString());
 
             bool expanderOn = false;
             if (this.nodeBox.Expander != null)
@@ -540,7 +540,8 @@ namespace Low
 
             Quad.PreDrawString(graphics);
 
-            if (LowGame.fonts[fontIndex] != null)
+            // A hidden label, or one bound to a hidden joint, is not drawn.
+            if (DrawOn && LowGame.fonts[fontIndex] != null)
             {
                 // The angle is negated for screen space, and the origin is half the measured size,
                 // so the text is centred on screenPos; only Scale.X times the zoom sets the

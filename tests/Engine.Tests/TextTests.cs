@@ -42,6 +42,9 @@ public class TextTests
 
             label.Bind(scene.j1);
             Assert.Equal(unbound, drawn());
+            scene.j1.DrawOn = false;
+            Assert.Equal(Rectangle.Empty, drawn());
+            scene.j1.DrawOn = true;
             scene.j1.Pos = new Vector2(100, 100);
             scene.Pose();
             Assert.Equal(new Rectangle(unbound.X, unbound.Y - 100, unbound.Width, unbound.Height), drawn());
@@ -51,6 +54,12 @@ public class TextTests
             scene.j1.Scale = new Vector2(2, 2);
             scene.Pose();
             DrawScene.AssertAt(game, drawn(), new Vector2(0, 100), cam, 2 * unbound.Height, 2 * unbound.Width, 3);
+
+            // Bound again while j1 is turned and doubled, it stays where it is.
+            Rectangle turned = drawn();
+            label.Unbind();
+            label.Bind(scene.j1);
+            Assert.Equal(turned, drawn());
         });
     }
 
@@ -63,7 +72,10 @@ public class TextTests
             TextGroup group = Labels(game, scene);
             CamInfo cam = new CamInfo();
             TextGroup loaded = scene.Add(new TextGroup("loaded"));
+            // Saved while j1 is hidden, the bound label keeps its own flag and shows with j1 again.
+            scene.j1.DrawOn = false;
             loaded.Load(scene.SaveAndRead(group), scene.fileVersion, null, null);
+            scene.j1.DrawOn = true;
 
             scene.j1.Pos = new Vector2(60, 90);
             scene.j1.Angle = 0.4f;
