@@ -119,14 +119,17 @@ Public Class Form7
 
         ' The kernel evaluates the assignment and returns the string in OutputForm; if that
         ' differs from the path, the kernel would not see the same folder, so the path is rejected
-        ' and the box is cleared.
+        ' and the box, the folder and the setting are cleared.
         If StrWollangutfilename <> 0 Then
             ml = MathLinkFactory.CreateKernelLink()
             ml.WaitAndDiscardAnswer()
             Dim content = ml.EvaluateToOutputForm("dirtarget =" & Chr(34) & riqi & Chr(34), 0)
+            ml.Close()
             If content <> GeneralWorkingDir Then
                 MsgBox("Sorry, we can not recognize this Chinese directory name:" & content & ", Please try another directory name")
                 TextBox20.Text = ""
+                GeneralWorkingDir = ""
+                My.Settings.GeneralWorkingDircosntant = ""
             Else
                 TextBox20.Text = GeneralWorkingDir
             End If
@@ -141,6 +144,7 @@ Public Class Form7
     Private Sub Button3_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button3.Click
         ml = MathLinkFactory.CreateKernelLink()
         ml.WaitAndDiscardAnswer()
+        ml.Close()
         
 
         Tssl = TextBox1.Text
@@ -165,6 +169,7 @@ Public Class Form7
 
         If Len(Tssl) = 0 Or Len(Lap) = 0 Or Len(L0) = 0 Or Len(Tm) = 0 Or Len(Cdens) = 0 Or Len(Mdens) = 0 Or Len(Te) = 0 Or Len(ga) = 0 Or Len(wavelength) = 0 Or Len(Poisson) = 0 Or Len(Ym) = 0 Or Len(kappa) = 0 Then
             MsgBox("Please input all parameters")
+            Exit Sub
         End If
 
         ' The three lists are indexed in parallel by sample number in the kernel, so the
@@ -173,11 +178,13 @@ Public Class Form7
         Sample1xx0 = TextBox18.Text
         If Len(Sample1xx0) = 0 Then
             MsgBox("Please input Samples' Distance")
+            Exit Sub
         Else
 
 
             Sample1xx0 = Replace(Sample1xx0, vbTab, " ")
             Sample1xx0 = Replace(Sample1xx0, vbCrLf, " ")  '将回行换成一个空格
+            Sample1xx0 = Replace(Sample1xx0, vbLf, " ")
             ' Runs of three spaces are cut here; MyTrim later collapses whatever runs remain.
             Sample1xx0 = Replace(Sample1xx0, "   ", " ")
             Sample1xx0 = Replace(Sample1xx0, ",", " ") '将逗号替换成空格
@@ -191,11 +198,13 @@ Public Class Form7
         Sample1xx0 = TextBox17.Text
         If Len(Sample1xx0) = 0 Then
             MsgBox("Please input Samples' Elevation")
+            Exit Sub
         Else
 
 
             Sample1xx0 = Replace(Sample1xx0, vbTab, " ")
             Sample1xx0 = Replace(Sample1xx0, vbCrLf, " ")  '将回行换成一个空格
+            Sample1xx0 = Replace(Sample1xx0, vbLf, " ")
             Sample1xx0 = Replace(Sample1xx0, "   ", " ")
             Sample1xx0 = Replace(Sample1xx0, ",", " ") '将逗号替换成空格
             Sample1xx0 = MyTrim(Sample1xx0) '去除开头和结尾的空格
@@ -207,11 +216,13 @@ Public Class Form7
         Sample1xx0 = TextBox16.Text
         If Len(Sample1xx0) = 0 Then
             MsgBox("Please input Temperature")
+            Exit Sub
         Else
 
 
             Sample1xx0 = Replace(Sample1xx0, vbTab, " ")
             Sample1xx0 = Replace(Sample1xx0, vbCrLf, " ")  '将回行换成一个空格
+            Sample1xx0 = Replace(Sample1xx0, vbLf, " ")
             Sample1xx0 = Replace(Sample1xx0, "   ", " ")
             Sample1xx0 = Replace(Sample1xx0, ",", " ") '将逗号替换成空格
             Sample1xx0 = MyTrim(Sample1xx0) '去除开头和结尾的空格
@@ -243,7 +254,7 @@ Public Class Form7
     End Sub
 
     Sub Modeling()
-        ml = MathLinkFactory.CreateKernelLink()
+        Dim ml As IKernelLink = MathLinkFactory.CreateKernelLink()
         ml.WaitAndDiscardAnswer()
         ' A single kernel command runs the whole model. The flexural rigidity is
         ' Ym*Te^3/(12*(1-nu^2)), with Ym scaled by 10^6. For each ic from 0 to precisionorder,
@@ -362,6 +373,7 @@ Public Class Form7
         ' This is evaluated only for its side effect of writing the PDF. It must follow DrawP1,
         ' because it exports "result".
         P2 = ml.EvaluateToImage("Export[dirtarget<>" & Chr(34) & "Modeled paleotopography.pdf" & Chr(34) & ",result];", 0, 0)
+        ml.Close()
 
         ' This is set last so that the timer's final tick already finds P1 assigned.
         Threadend = 1

@@ -10,6 +10,7 @@ Namespace Wolfram.NETLink
         Sub WaitAndDiscardAnswer()
         Function EvaluateToOutputForm(ByVal expr As String, ByVal pageWidth As Integer) As String
         Function EvaluateToImage(ByVal expr As String, ByVal width As Integer, ByVal height As Integer) As Image
+        Sub Close()
     End Interface
 
     Public Class MathLinkFactory
@@ -21,12 +22,17 @@ Namespace Wolfram.NETLink
     Friend Class KernelLink
         Implements IKernelLink
 
+        ' Set by Close; a closed link hands nothing on and answers Nothing, as the kernel's link
+        ' answers when it cannot reach the kernel.
+        Private closed As Boolean
+
         Public Sub WaitAndDiscardAnswer() Implements IKernelLink.WaitAndDiscardAnswer
         End Sub
 
         ' An assignment of a string literal answers with the string's value, its escapes undone,
         ' as OutputForm shows it; anything else answers "".
         Public Function EvaluateToOutputForm(ByVal expr As String, ByVal pageWidth As Integer) As String Implements IKernelLink.EvaluateToOutputForm
+            If closed Then Return Nothing
             Console.WriteLine(expr)
             Dim m As Match = Regex.Match(expr, "^\s*\w+\s*=\s*""((?:[^""\\]|\\.)*)""\s*;?\s*$", RegexOptions.Singleline)
             If Not m.Success Then Return ""
@@ -34,6 +40,7 @@ Namespace Wolfram.NETLink
         End Function
 
         Public Function EvaluateToImage(ByVal expr As String, ByVal width As Integer, ByVal height As Integer) As Image Implements IKernelLink.EvaluateToImage
+            If closed Then Return Nothing
             Console.WriteLine(expr)
             Dim b As New Bitmap(If(width > 0, width, 360), If(height > 0, height, 220))
             Using g As Graphics = Graphics.FromImage(b)
@@ -41,6 +48,10 @@ Namespace Wolfram.NETLink
             End Using
             Return b
         End Function
+
+        Public Sub Close() Implements IKernelLink.Close
+            closed = True
+        End Sub
     End Class
 
 End Namespace

@@ -6,7 +6,7 @@ Imports Xunit
 
 ' Form7 as the program joins it, with the stand-in kernel of stubs/ printing what it is handed.
 Public Class Form7Tests
-    Private ReadOnly Kernel As New StringWriter
+    Private ReadOnly Kernel As New Gate
     Private ReadOnly Shown As New List(Of String)
     Private Choice As String = "OK"
 
@@ -32,6 +32,22 @@ Public Class Form7Tests
         AddHandler f.Disposed, Sub() t.Dispose()
         f.Show()
         Return f
+    End Function
+
+    ' Holds the thread that hands the kernel a model inside that call until Go is set.
+    Private Class Gate
+        Inherits StringWriter
+        Public ReadOnly Go As New Threading.ManualResetEvent(True)
+        Public Overrides Sub WriteLine(value As String)
+            MyBase.WriteLine(value)
+            If value.StartsWith("ClearAll[") Then Go.WaitOne()
+        End Sub
+    End Class
+
+    ' Whether the form's last kernel link still answers, that is, was left open.
+    Private Shared Function LinkOpen(f As Form7) As Boolean
+        Dim ml = CType(GetType(Form7).GetField("ml", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(f), Wolfram.NETLink.IKernelLink)
+        Return ml.EvaluateToOutputForm("x=""open""", 0) IsNot Nothing
     End Function
 
     Private Shared Function Until(done As Func(Of Boolean)) As Boolean
@@ -60,7 +76,7 @@ Public Class Form7Tests
         Using f = Open()
             File.WriteAllText(dir & "Report.txt", "Misfit:0.5")
             f.TextBox18.Text = " 0," & vbTab & "32   56.2" & vbCrLf & "65 "
-            f.TextBox17.Text = "0.3,0.4" & vbCrLf & "0.5" & vbTab & "0.6"
+            f.TextBox17.Text = "0.3,0.4" & vbLf & "0.5" & vbTab & "0.6"
             f.TextBox16.Text = "70  60    50,40"
             f.Button3.PerformClick()
             Assert.True(Until(Function() Not f.Timer1.Enabled))
@@ -72,16 +88,34 @@ Public Class Form7Tests
             Assert.Equal("Misfit:0.5", f.TextBox19.Text)
             Assert.Equal("Misfit:0.5", File.ReadAllText(dir & "Backup_of_Report.txt"))
             Assert.NotNull(f.PictureBox1.Image)
+            Assert.False(LinkOpen(f))
         End Using
     End Sub
 
-    <Fact> Sub T3_EmptyParameterOrListShowsMessage()
+    <Fact> Sub T3_RunKeepsItsKernelWhenRunIsClickedAgain()
+        Using f = Open()
+            Kernel.Go.Reset()
+            f.Button3.PerformClick()
+            Until(Function() Kernel.ToString().Contains("ClearAll["))
+            f.TextBox5.Text = ""
+            f.Button3.PerformClick()
+            Kernel.Go.Set()
+            Assert.True(Until(Function() Not f.Timer1.Enabled))
+            Assert.Contains("result=Show[", Kernel.ToString())
+        End Using
+    End Sub
+
+    <Fact> Sub T3_EmptyParameterOrListShowsMessageAndRunsNothing()
         Using f = Open()
             f.TextBox5.Text = ""
             f.TextBox17.Text = ""
             f.Button3.PerformClick()
+            f.TextBox5.Text = "400"
+            f.Button3.PerformClick()
             Until(Function() Shown.Count = 2)
             Assert.Equal({"Please input all parameters", "Please input Samples' Elevation"}, Shown)
+            Threading.Thread.Sleep(300)
+            Assert.DoesNotContain("ClearAll[", Kernel.ToString())
         End Using
     End Sub
 
@@ -108,6 +142,11 @@ Public Class Form7Tests
             f.FolderBrowserDialog1.SelectedPath = d
             f.Button5.PerformClick()
             Assert.Equal("", f.TextBox20.Text)
+            Assert.False(LinkOpen(f))
+            f.Button3.PerformClick()
+            Assert.Equal(AppDomain.CurrentDomain.BaseDirectory, f.TextBox20.Text)
+            Choice = "Cancel"
+            f.Button5.PerformClick()
             Assert.Equal({"Sorry, we can not recognize this Chinese directory name:, Please try another directory name"}, Shown)
         End Using
     End Sub
