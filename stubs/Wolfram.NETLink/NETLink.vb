@@ -22,8 +22,7 @@ Namespace Wolfram.NETLink
     Friend Class KernelLink
         Implements IKernelLink
 
-        ' Set by Close; a closed link hands nothing on and answers Nothing, as the kernel's link
-        ' answers when it cannot reach the kernel.
+        ' Set by Close; a closed link hands nothing on and answers Nothing.
         Private closed As Boolean
 
         Public Sub WaitAndDiscardAnswer() Implements IKernelLink.WaitAndDiscardAnswer
