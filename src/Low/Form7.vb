@@ -38,7 +38,7 @@ Public Class Form7
     ''' </summary>
     Dim dirtarget As String
     Dim dirtargetTimer As String
-    Public i As Long = 0
+    Public runCount As Long = 0
     ''' <summary>
     ''' Threadend is "0" while a run is in progress and "1" once Modeling has set P1; Timer1 stops
     ''' only after it sees 1.
@@ -81,38 +81,38 @@ Public Class Form7
 
         ' Backslashes are doubled so the path survives inside a Wolfram string literal, e.g.
         ' C:\out\ becomes C:\\out\\.
-        Dim riqi As String = Replace(GeneralWorkingDir, "\", "\\")
+        Dim kernelDir As String = Replace(GeneralWorkingDir, "\", "\\")
 
         'Trust Window Center Directory
-        Dim StrWollangutfilename As Long = 0
+        Dim otherChars As Long = 0
         ' The scan starts at character 3 to skip a drive prefix such as "C:". Only the characters
         ' listed below count as plain; any other character sends the path through the kernel check
         ' below.
         For i As Long = 3 To Len(GeneralWorkingDir)
-            Dim abba As Long = Asc(Mid(GeneralWorkingDir, i, 1))
-            Select Case abba
+            Dim charCode As Long = Asc(Mid(GeneralWorkingDir, i, 1))
+            Select Case charCode
                 Case 32
-                    StrWollangutfilename = StrWollangutfilename + 0
+                    otherChars = otherChars + 0
                 Case 40, 41
-                    StrWollangutfilename = StrWollangutfilename + 0
+                    otherChars = otherChars + 0
                 Case 45   '-
-                    StrWollangutfilename = StrWollangutfilename + 0
+                    otherChars = otherChars + 0
                 Case 46  '.
-                    StrWollangutfilename = StrWollangutfilename + 0
+                    otherChars = otherChars + 0
                 Case 92 '\
-                    StrWollangutfilename = StrWollangutfilename + 0
+                    otherChars = otherChars + 0
                 Case 48 To 57  '09
-                    StrWollangutfilename = StrWollangutfilename + 0
+                    otherChars = otherChars + 0
                 Case 65 To 90   'A-Z
-                    StrWollangutfilename = StrWollangutfilename + 0
+                    otherChars = otherChars + 0
                 Case 97 To 122   'a-z
-                    StrWollangutfilename = StrWollangutfilename + 0
+                    otherChars = otherChars + 0
                 Case Else
-                    StrWollangutfilename = StrWollangutfilename + 1
+                    otherChars = otherChars + 1
             End Select
         Next
 
-        If StrWollangutfilename = 0 Then
+        If otherChars = 0 Then
             TextBox20.Text = GeneralWorkingDir
         End If
 
@@ -120,10 +120,10 @@ Public Class Form7
         ' The kernel evaluates the assignment and returns the string in OutputForm; if that
         ' differs from the path, the kernel would not see the same folder, so the path is rejected
         ' and the box, the folder and the setting are cleared.
-        If StrWollangutfilename <> 0 Then
+        If otherChars <> 0 Then
             ml = MathLinkFactory.CreateKernelLink()
             ml.WaitAndDiscardAnswer()
-            Dim content = ml.EvaluateToOutputForm("dirtarget =" & Chr(34) & riqi & Chr(34), 0)
+            Dim content = ml.EvaluateToOutputForm("dirtarget =" & Chr(34) & kernelDir & Chr(34), 0)
             ml.Close()
             If content <> GeneralWorkingDir Then
                 MsgBox("Sorry, we can not recognize this Chinese directory name:" & content & ", Please try another directory name")
@@ -164,8 +164,8 @@ Public Class Form7
         intialBR = TextBox14.Text
         precisionorder = TextBox15.Text
 
-        i = i + 1
-        Dim Sample1xx0 As String
+        runCount = runCount + 1
+        Dim sampleList As String
 
         If Len(Tssl) = 0 Or Len(Lap) = 0 Or Len(L0) = 0 Or Len(Tm) = 0 Or Len(Cdens) = 0 Or Len(Mdens) = 0 Or Len(Te) = 0 Or Len(ga) = 0 Or Len(wavelength) = 0 Or Len(Poisson) = 0 Or Len(Ym) = 0 Or Len(kappa) = 0 Then
             MsgBox("Please input all parameters")
@@ -175,59 +175,59 @@ Public Class Form7
         ' The three lists are indexed in parallel by sample number in the kernel, so the
         ' temperature list needs at least as many entries as the distance list. Each segment
         ' condition xx[[i]]<=x<=xx[[i+1]] only holds when distances are in ascending order.
-        Sample1xx0 = TextBox18.Text
-        If Len(Sample1xx0) = 0 Then
+        sampleList = TextBox18.Text
+        If Len(sampleList) = 0 Then
             MsgBox("Please input Samples' Distance")
             Exit Sub
         Else
 
 
-            Sample1xx0 = Replace(Sample1xx0, vbTab, " ")
-            Sample1xx0 = Replace(Sample1xx0, vbCrLf, " ")  '将回行换成一个空格
-            Sample1xx0 = Replace(Sample1xx0, vbLf, " ")
+            sampleList = Replace(sampleList, vbTab, " ")
+            sampleList = Replace(sampleList, vbCrLf, " ")  '将回行换成一个空格
+            sampleList = Replace(sampleList, vbLf, " ")
             ' Runs of three spaces are cut here; MyTrim later collapses whatever runs remain.
-            Sample1xx0 = Replace(Sample1xx0, "   ", " ")
-            Sample1xx0 = Replace(Sample1xx0, ",", " ") '将逗号替换成空格
-            Sample1xx0 = MyTrim(Sample1xx0) '去除开头和结尾的空格
-            Sample1xx0 = Replace(Sample1xx0, " ", ",") '将空格替换成逗号
+            sampleList = Replace(sampleList, "   ", " ")
+            sampleList = Replace(sampleList, ",", " ") '将逗号替换成空格
+            sampleList = MyTrim(sampleList) '去除开头和结尾的空格
+            sampleList = Replace(sampleList, " ", ",") '将空格替换成逗号
             ' Worked example: "0, 32, 56.2" becomes "0  32  56.2", then MyTrim gives "0 32 56.2",
             ' then "0,32,56.2", and finally "{0,32,56.2}".
-            xx0 = "{" & Sample1xx0 & "}"
+            xx0 = "{" & sampleList & "}"
         End If
 
-        Sample1xx0 = TextBox17.Text
-        If Len(Sample1xx0) = 0 Then
+        sampleList = TextBox17.Text
+        If Len(sampleList) = 0 Then
             MsgBox("Please input Samples' Elevation")
             Exit Sub
         Else
 
 
-            Sample1xx0 = Replace(Sample1xx0, vbTab, " ")
-            Sample1xx0 = Replace(Sample1xx0, vbCrLf, " ")  '将回行换成一个空格
-            Sample1xx0 = Replace(Sample1xx0, vbLf, " ")
-            Sample1xx0 = Replace(Sample1xx0, "   ", " ")
-            Sample1xx0 = Replace(Sample1xx0, ",", " ") '将逗号替换成空格
-            Sample1xx0 = MyTrim(Sample1xx0) '去除开头和结尾的空格
-            Sample1xx0 = Replace(Sample1xx0, " ", ",") '将空格替换成逗号
-            BR0 = "{" & Sample1xx0 & "}"
+            sampleList = Replace(sampleList, vbTab, " ")
+            sampleList = Replace(sampleList, vbCrLf, " ")  '将回行换成一个空格
+            sampleList = Replace(sampleList, vbLf, " ")
+            sampleList = Replace(sampleList, "   ", " ")
+            sampleList = Replace(sampleList, ",", " ") '将逗号替换成空格
+            sampleList = MyTrim(sampleList) '去除开头和结尾的空格
+            sampleList = Replace(sampleList, " ", ",") '将空格替换成逗号
+            BR0 = "{" & sampleList & "}"
         End If
 
 
-        Sample1xx0 = TextBox16.Text
-        If Len(Sample1xx0) = 0 Then
+        sampleList = TextBox16.Text
+        If Len(sampleList) = 0 Then
             MsgBox("Please input Temperature")
             Exit Sub
         Else
 
 
-            Sample1xx0 = Replace(Sample1xx0, vbTab, " ")
-            Sample1xx0 = Replace(Sample1xx0, vbCrLf, " ")  '将回行换成一个空格
-            Sample1xx0 = Replace(Sample1xx0, vbLf, " ")
-            Sample1xx0 = Replace(Sample1xx0, "   ", " ")
-            Sample1xx0 = Replace(Sample1xx0, ",", " ") '将逗号替换成空格
-            Sample1xx0 = MyTrim(Sample1xx0) '去除开头和结尾的空格
-            Sample1xx0 = Replace(Sample1xx0, " ", ",") '将空格替换成逗号
-            TotalsamplesMeanT0 = "{" & Sample1xx0 & "}"
+            sampleList = Replace(sampleList, vbTab, " ")
+            sampleList = Replace(sampleList, vbCrLf, " ")  '将回行换成一个空格
+            sampleList = Replace(sampleList, vbLf, " ")
+            sampleList = Replace(sampleList, "   ", " ")
+            sampleList = Replace(sampleList, ",", " ") '将逗号替换成空格
+            sampleList = MyTrim(sampleList) '去除开头和结尾的空格
+            sampleList = Replace(sampleList, " ", ",") '将空格替换成逗号
+            TotalsamplesMeanT0 = "{" & sampleList & "}"
         End If
         If Len(GeneralWorkingDir) = 0 Then
             GeneralWorkingDir = AppDomain.CurrentDomain.SetupInformation.ApplicationBase

@@ -59,7 +59,7 @@ Public Class Form7Tests
         Return done()
     End Function
 
-    <Fact> Sub T1_LoadShowsDefaultsAndDeletesOldReport()
+    <Fact> Sub LoadShowsDefaultsAndDeletesOldReport()
         File.WriteAllText("Report.txt", "old")
         File.WriteAllText("Backup_of_Report.txt", "old")
         Using f = Open()
@@ -71,7 +71,7 @@ Public Class Form7Tests
         End Using
     End Sub
 
-    <Fact> Sub T3_RunHandsListsToKernelShowsReportAndImage()
+    <Fact> Sub RunHandsListsToKernelShowsReportAndImage()
         Dim dir = AppDomain.CurrentDomain.BaseDirectory ' the output folder when none is chosen
         Using f = Open()
             File.WriteAllText(dir & "Report.txt", "Misfit:0.5")
@@ -92,7 +92,7 @@ Public Class Form7Tests
         End Using
     End Sub
 
-    <Fact> Sub T3_RunKeepsItsKernelWhenRunIsClickedAgain()
+    <Fact> Sub RunKeepsItsKernelWhenRunIsClickedAgain()
         Using f = Open()
             Kernel.Go.Reset()
             f.Button3.PerformClick()
@@ -105,7 +105,7 @@ Public Class Form7Tests
         End Using
     End Sub
 
-    <Fact> Sub T3_EmptyParameterOrListShowsMessageAndRunsNothing()
+    <Fact> Sub EmptyParameterOrListShowsMessageAndRunsNothing()
         Using f = Open()
             f.TextBox5.Text = ""
             f.TextBox17.Text = ""
@@ -119,7 +119,7 @@ Public Class Form7Tests
         End Using
     End Sub
 
-    <Fact> Sub T2_BrowseKeepsFolderThatSurvivesKernelRoundTrip()
+    <Fact> Sub BrowseKeepsFolderThatSurvivesKernelRoundTrip()
         Dim d = Path.Combine(Path.GetTempPath(), "Low-T 低温")
         Directory.CreateDirectory(d)
         Using f = Open()
@@ -135,7 +135,7 @@ Public Class Form7Tests
         End Using
     End Sub
 
-    <Fact> Sub T2_FolderTheKernelReadsOtherwiseIsRefused()
+    <Fact> Sub FolderTheKernelReadsOtherwiseIsRefused()
         Dim d = Path.Combine(Path.GetTempPath(), "Low""T")
         Directory.CreateDirectory(d)
         Using f = Open()
