@@ -64,9 +64,6 @@ public class BigFile
             File.Delete(pathFileFull);
         }
 
-        string text = Path.GetDirectoryName(pathFileFull);
-        DirectoryInfo dir_ = new DirectoryInfo(pathFileFull);
-
         // create the file
         using (FileStream fs = File.Create(pathFileFull))
         {
