@@ -28,10 +28,10 @@ public class ByteCounter
 
         copyFS = new FileStream(fnamePath, FileMode.Open, FileAccess.Read, FileShare.Read);
         BinaryReader br = new BinaryReader(copyFS);
-        string b = AnimNode.ReadString(br);
+        string prefix = AnimNode.ReadString(br);
         long offset = 0;
         long fZeroStart;
-        if (b == countBytePrefix)
+        if (prefix == countBytePrefix)
         {
             fZeroStart = AnimNode.ReadLong(br);
             offset = copyFS.Position;//end of fZeroStart

@@ -475,15 +475,15 @@ namespace Low
                 }
 
                 // Frame 1 is the caller of ASSERT, not ASSERT itself.
-                string s = message + stackStr + st.GetFrame(1).ToString();
-                LowGame.SaveToErrorFile(s);
+                string exceptionMsg = message + stackStr + st.GetFrame(1).ToString();
+                LowGame.SaveToErrorFile(exceptionMsg);
                 if (fullScreen == false)
 				{
-                    throw new Exception(s);
+                    throw new Exception(exceptionMsg);
 				}
                 else
                 {
-                    System.Console.WriteLine(s);
+                    System.Console.WriteLine(exceptionMsg);
                     game.graphics.ToggleFullScreen();
                 }
             }
