@@ -338,7 +338,7 @@ public class CamInfo
 
                     // viewPos holds the running mean for now. MaxViewFind later replaces it with
                     // the midpoint of the bounding box.
-                    viewPos = consideredViewPosAvg / (float)consideredPosNum;
+                    viewPos = consideredViewPosAvg / consideredPosNum;
 
                     float dist = Vector2.Distance(-checkPos, viewPos);
                     if (dist > maxViewDist)
