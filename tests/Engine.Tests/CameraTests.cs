@@ -186,7 +186,7 @@ public class CameraTests
     [Fact]
     public void SavedCameraLoadsItsPositionAndZoomOrIsSkipped()
     {
-        string file = Path.Combine(Path.GetTempPath(), "h6_cam_" + Guid.NewGuid());
+        string file = Path.Combine(Path.GetTempPath(), "low_cam_" + Guid.NewGuid());
         CamInfo cam = new CamInfo();
         cam.Pos = new Vector2(-123.5f, 45.25f);
         cam.Zoom = 0.75f;

@@ -6,7 +6,7 @@ using Microsoft.Xna.Framework.Graphics;
 using Microsoft.Xna.Framework.Input;
 
 /// <summary>
-/// E9, the level editor's pieces the engine holds: outliner boxes, hot-key buttons, the message
+/// The level editor's pieces the engine holds: outliner boxes, hot-key buttons, the message
 /// console, the UV tool, debug drawing and picking. The editor is the caller; these tests call the
 /// pieces as it would, with input fed as MonoGame state.
 /// </summary>
@@ -212,7 +212,7 @@ public class EditorTests
     /// </summary>
     static Skeleton SaveAndLoad(LowGame game, Skeleton skel, TBox.ONCallback onCallback)
     {
-        string file = Path.Combine(Path.GetTempPath(), "h7_skel_" + Guid.NewGuid() + ".txt");
+        string file = Path.Combine(Path.GetTempPath(), "low_skel_" + Guid.NewGuid() + ".txt");
         using (FileStream fs = File.Create(file))
         {
             skel.Save(fs, 1);
@@ -414,7 +414,7 @@ public class EditorTests
     /// </summary>
     static string MakePng(LowGame game, int width, int height)
     {
-        string dir = Path.Combine(Path.GetTempPath(), "h7_" + Guid.NewGuid());
+        string dir = Path.Combine(Path.GetTempPath(), "low_tex_" + Guid.NewGuid());
         Directory.CreateDirectory(dir);
         string file = Path.Combine(dir, "tex.png");
         Color[] texels = new Color[width * height];

@@ -7,7 +7,7 @@ using Microsoft.Xna.Framework.Input;
 
 public class FileTests : IDisposable
 {
-    readonly string root = Path.Combine(Path.GetTempPath(), "h8_" + Guid.NewGuid().ToString("N"));
+    readonly string root = Path.Combine(Path.GetTempPath(), "low_files_" + Guid.NewGuid().ToString("N"));
 
     public FileTests()
     {
