@@ -62,8 +62,7 @@ public class GameplayData
         AnimNode.AddTextLine(fs, this.refPoseName);
         if (this.animNames == null)
         {
-            int i = 0;
-            AnimNode.AddTextLine(fs, i.ToString());
+            AnimNode.AddTextLine(fs, 0.ToString());
         }
         else
         {
@@ -330,15 +329,15 @@ public static class CollHelp
 
         //first pt
         pts[0] = new Vector2(otherPos.X + radLength * (float)Math.Sin(theta), otherPos.Y + radLength * (float)Math.Cos(theta));
-        theta += (float)(2.0f * radTL);
+        theta += 2.0f * radTL;
 
         //second pt
         pts[1] = new Vector2(otherPos.X + radLength * (float)Math.Sin(theta), otherPos.Y + radLength * (float)Math.Cos(theta));
-        theta += (float)(2.0f * radTR);
+        theta += 2.0f * radTR;
 
         //third pt
         pts[2] = new Vector2(otherPos.X + radLength * (float)Math.Sin(theta), otherPos.Y + radLength * (float)Math.Cos(theta));
-        theta += (float)(2.0f * radTL);
+        theta += 2.0f * radTL;
 
         //fourth pt
         pts[3] = new Vector2(otherPos.X + radLength * (float)Math.Sin(theta), otherPos.Y + radLength * (float)Math.Cos(theta));
@@ -449,7 +448,7 @@ public static class CollHelp
         Vector2.Dot(ref diff2, ref diff2, out dot2);
         float distSquared = dot2;
 
-        float reqDistSquared = (float)(circRad * circRad);
+        float reqDistSquared = circRad * circRad;
         bool retValue = (distSquared <= reqDistSquared);
         if (retValue)
         {
@@ -709,7 +708,6 @@ public static class CollHelp
     public static bool RectCircleHitInternal(Vector2 pos, Vector2 halfSize, float angle, Vector2[] vecPtsIn, Vector2 otherPos, float otherRad, bool fullInfo, CollHit collHit)
     {
         bool retValue = false;
-        Vector2 point = Vector2.Zero;
         for (int i = 0; i < 4; i++)
         {
             int j = (i == 3) ? 0 : i + 1;
