@@ -391,8 +391,8 @@ public static class CollHelp
             collHit.startInside |= PointRectHitInternal(startPos, otherVecPts);
             // The normal uses the edge that gave the nearest crossing, from corner secondLineIndex
             // to the next corner, wrapping 3 to 0.
-            int secondLineIndex2 = (secondLineIndex == 3) ? 0 : secondLineIndex + 1;
-            collHit.normal = LineNormal(startPos, endPos, otherVecPts[secondLineIndex], otherVecPts[secondLineIndex2]);
+            int secondLineEndIndex = (secondLineIndex == 3) ? 0 : secondLineIndex + 1;
+            collHit.normal = LineNormal(startPos, endPos, otherVecPts[secondLineIndex], otherVecPts[secondLineEndIndex]);
         }
         else
         {
@@ -428,9 +428,9 @@ public static class CollHelp
         // enter picks the side of the projected point on which the entry point lies: backward
         // along the line when the centre is ahead of pt1.
         float enter = (dot > 0) ? -1 : 1;
-        float dot1;
-        Vector2.Dot(ref line, ref line, out dot1);
-        float u = dot / dot1;
+        float lineLengthSquared;
+        Vector2.Dot(ref line, ref line, out lineLengthSquared);
+        float u = dot / lineLengthSquared;
         // Taken before u is clamped. The entry point is measured from the projection onto the
         // infinite line, not from the nearest segment point.
         Vector2 projection = pt1 + u * line;
@@ -442,11 +442,10 @@ public static class CollHelp
         {
             u = 1;
         }
-        Vector2 projection2 = pt1 + u * line;
-        Vector2 diff2 = circPoint - projection2;
-        float dot2;
-        Vector2.Dot(ref diff2, ref diff2, out dot2);
-        float distSquared = dot2;
+        Vector2 clampedProjection = pt1 + u * line;
+        Vector2 clampedDiff = circPoint - clampedProjection;
+        float distSquared;
+        Vector2.Dot(ref clampedDiff, ref clampedDiff, out distSquared);
 
         float reqDistSquared = circRad * circRad;
         bool retValue = (distSquared <= reqDistSquared);
@@ -454,11 +453,11 @@ public static class CollHelp
         {
             if (fullInfo)
             {
-                Vector2 delta2 = projection - circPoint;
-                float delta2Length = delta2.Length();
+                Vector2 projectionDiff = projection - circPoint;
+                float projectionDist = projectionDiff.Length();
                 // lineRad is half the chord, r*sin(acos(d/r)) = sqrt(r^2 - d^2). Example: r = 5
                 // and d = 3 give 4.
-                float alpha = (float)Math.Acos(delta2Length / circRad);
+                float alpha = (float)Math.Acos(projectionDist / circRad);
                 float lineRad = (float)(circRad * Math.Sin(alpha)); //min length to subtract from projection
 
                 Vector2 reference = line;
@@ -470,10 +469,10 @@ public static class CollHelp
                     enter = (Vector2.DistanceSquared(pt1, circPoint) < reqDistSquared) ? -enter : enter;
                 }
                 Vector2 intersection = line * enter * lineRad + projection;
-                Vector2 delta3 = intersection - pt1;
+                Vector2 intersectionDiff = intersection - pt1;
                 // t is a distance ratio, so it is never negative, even if the chosen point lies
                 // behind pt1.
-                float t = delta3.Length() / reference.Length();
+                float t = intersectionDiff.Length() / reference.Length();
 
                 if (t <= collHit.t)
                 {
