@@ -284,8 +284,7 @@ namespace Low
             // centre, with a small marker square at the end.
             Vector2 connectDir = this.DrawPos - connectNode.drawInfo.pos;
             float len = connectDir.Length();
-            Vector2 halfSize = this.HalfSize;
-            float selfSize = halfSize.Length();
+            float selfSize = this.HalfSize.Length();
             float rad = len - 0.5f * selfSize;
             // If the node sits exactly on the joint, the direction has zero length and is left
             // zero (normalising it would give NaN), so both are drawn on the joint.
@@ -330,8 +329,7 @@ namespace Low
         /// </summary>
         public override void Save(FileStream fs, float version)
         {
-            int nodeTypeInt = (int)nodeType;
-            AddTextLine(fs, nodeTypeInt.ToString());
+            AddTextLine(fs, ((int)nodeType).ToString());
 
             AddTextLine(fs, this.id.ToString());
             AddTextLine(fs, this.nodeBox.Text);
@@ -353,18 +351,15 @@ namespace Low
 
             AddTextLine(fs, hitFlags.ToString());
 
-            int collStyleInt = (int)CollStyle;
-            AddTextLine(fs, collStyleInt.ToString());
+            AddTextLine(fs, ((int)CollStyle).ToString());
 
-            int hitMatInt = (int)HitMaterial;
-            AddTextLine(fs, hitMatInt.ToString());
+            AddTextLine(fs, ((int)HitMaterial).ToString());
 
 
             // -1 marks an unbound node; otherwise the joint id is saved.
             if (this.bindJoint == null)
             {
-                int negOne = -1;
-                AddTextLine(fs, negOne.ToString());
+                AddTextLine(fs, (-1).ToString());
             }
             else
             {
