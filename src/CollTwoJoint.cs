@@ -452,8 +452,7 @@ public class CollTwoJoint : CollNode
         // later resolution.
         if (bindJointTwo == null)
         {
-            int bindIndex = -1;
-            AddTextLine(fs, bindIndex.ToString());
+            AddTextLine(fs, (-1).ToString());
         }
         else
         {
