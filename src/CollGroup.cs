@@ -334,12 +334,12 @@ public class CollGroup : AnimNode
 
         // Only the Next chain from CollStart is counted and saved, so children reached through
         // StartChild are not written here.
-        AnimNode nodeCount = CollStart;
+        AnimNode countNode = CollStart;
         int count = 0;
-        while (nodeCount != null)
+        while (countNode != null)
         {
             count++;
-            nodeCount = nodeCount.Next;
+            countNode = countNode.Next;
         }
         AddTextLine(fs, count.ToString());
 
