@@ -223,7 +223,7 @@ public class VerletNode : AnimNode
         if (vJoint.VerletPointIndex >= 0 && vJoint.VerletPointIndex < pointMax - 1)
         {
             Vector2 segmentVector = pointList[vJoint.VerletPointIndex + 1] - pointList[vJoint.VerletPointIndex];
-            float newAngle = (float)Math.Atan2((double)segmentVector.Y, (double)segmentVector.X);
+            float newAngle = (float)Math.Atan2(segmentVector.Y, segmentVector.X);
             // totalAngle is the segment direction with the bind-time offset removed. The branches
             // below turn it into an angle relative to the parent, with corrections for mirrored
             // scale axes.
@@ -549,7 +549,7 @@ public class VerletNode : AnimNode
                     // angleOffset is the segment's world angle minus the joint's own draw angle at
                     // bind time. UpdateDrawInfo subtracts it back to recover the joint's local
                     // rotation.
-                    float newAngle = (float)Math.Atan2((double)difVec.Y, (double)difVec.X) - oldJoint.drawInfo.angle;
+                    float newAngle = (float)Math.Atan2(difVec.Y, difVec.X) - oldJoint.drawInfo.angle;
                     angleOffset[i] = newAngle;
                     segmentLength[i] = difVec.Length();
                 }
@@ -853,8 +853,8 @@ public class VerletNode : AnimNode
         {
             Vector2 segmentVector = pointList[index + 1] - pointList[index];
             double averageAngle = 0.5f * (angleLimitMin[index] + angleLimitMax[index]);
-            double segmentAngle = Math.Atan2((double)segmentVector.Y,
-                (double)segmentVector.X);
+            double segmentAngle = Math.Atan2(segmentVector.Y,
+                segmentVector.X);
             double segmentAngleModded = MathHelp.ConvertAngle(segmentAngle);
             // This applies the limit on the first segment relative to the start anchor's rotation,
             // turned by pi. It is only used when there is no end anchor.
@@ -920,13 +920,13 @@ public class VerletNode : AnimNode
                     poseI = endJointAnchor.DrawPos;
                 }
                 Vector2 segmentVector = pointList[i - 1] - pointList[i];
-                double segmentAngle = Math.Atan2((double)segmentVector.Y,
-                    (double)segmentVector.X);
+                double segmentAngle = Math.Atan2(segmentVector.Y,
+                    segmentVector.X);
                 double segmentAngleModded = MathHelp.ConvertAngle(segmentAngle);
 
                 Vector2 lastSegmentVector = poseI - pointList[i];
-                double lastSegmentAngle = Math.Atan2((double)lastSegmentVector.Y,
-                    (double)lastSegmentVector.X);
+                double lastSegmentAngle = Math.Atan2(lastSegmentVector.Y,
+                    lastSegmentVector.X);
                 double lastSegmentAngleModded = MathHelp.ConvertAngle(lastSegmentAngle);
 
                 //this stuff has to do with angle limits for points that are now flipped 
@@ -1013,8 +1013,8 @@ public class VerletNode : AnimNode
                     }
 
                     segmentVector = pointList[i - 1] - pointList[i];
-                    segmentAngle = Math.Atan2((double)segmentVector.Y,
-                        (double)segmentVector.X);
+                    segmentAngle = Math.Atan2(segmentVector.Y,
+                        segmentVector.X);
                     segmentAngleModded = MathHelp.ConvertAngle(segmentAngle);
 
                     // This returns 2 when the max limit was hit, 1 when the min limit was hit, and
@@ -1036,13 +1036,13 @@ public class VerletNode : AnimNode
                 && angleLimitSign[i] != 0)
             {
                 Vector2 segmentVector = pointList[i - 1] - pointList[i];
-                double segmentAngle = Math.Atan2((double)segmentVector.Y,
-                    (double)segmentVector.X);
+                double segmentAngle = Math.Atan2(segmentVector.Y,
+                    segmentVector.X);
                 double segmentAngleModded = MathHelp.ConvertAngle(segmentAngle);
 
                 Vector2 lastSegmentVector = pointList[i + 1] - pointList[i];
-                double lastSegmentAngle = Math.Atan2((double)lastSegmentVector.Y,
-                    (double)lastSegmentVector.X);
+                double lastSegmentAngle = Math.Atan2(lastSegmentVector.Y,
+                    lastSegmentVector.X);
                 double lastSegmentAngleModded = MathHelp.ConvertAngle(lastSegmentAngle);
 
                 //this stuff has to do with angle limits for points that are now flipped 
@@ -1127,7 +1127,7 @@ public class VerletNode : AnimNode
         // scaled by the square of the step in seconds. For example, 25 ms gives 0.025 s, and a
         // gravity of (0, 400) adds (0, 0.25) to the step.
         float newTime = milliseconds * 0.001f;
-        Vector2 gravVec = this.gravVec * (float)newTime * (float)newTime;
+        Vector2 gravVec = this.gravVec * newTime * newTime;
         Joint tempJoint = BindJoint;
 
         Vector2 attachVec;
