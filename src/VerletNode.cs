@@ -914,17 +914,17 @@ public class VerletNode : AnimNode
             if (i > 0 && i < pointMax - 1 && pointMax > 2
                 && angleLimitSign[i] != 0)
             {
-                Vector2 poseI = pointList[i + 1];
+                Vector2 nextPoint = pointList[i + 1];
                 if (i + 1 == pointMax - 1)
                 {
-                    poseI = endJointAnchor.DrawPos;
+                    nextPoint = endJointAnchor.DrawPos;
                 }
                 Vector2 segmentVector = pointList[i - 1] - pointList[i];
                 double segmentAngle = Math.Atan2(segmentVector.Y,
                     segmentVector.X);
                 double segmentAngleModded = MathHelp.ConvertAngle(segmentAngle);
 
-                Vector2 lastSegmentVector = poseI - pointList[i];
+                Vector2 lastSegmentVector = nextPoint - pointList[i];
                 double lastSegmentAngle = Math.Atan2(lastSegmentVector.Y,
                     lastSegmentVector.X);
                 double lastSegmentAngleModded = MathHelp.ConvertAngle(lastSegmentAngle);
@@ -993,11 +993,11 @@ public class VerletNode : AnimNode
                     }
 
                     Vector2 newSegmentVector = new Vector2(0, 0);
-                    double cubicDir = rotateAngle + segmentAngleModded - Math.PI;
+                    double newAngle = rotateAngle + segmentAngleModded - Math.PI;
                     newSegmentVector.X = segmentLength[i - 1] * chainScale
-                                            * (float)Math.Cos(cubicDir);
+                                            * (float)Math.Cos(newAngle);
                     newSegmentVector.Y = segmentLength[i - 1] * chainScale
-                                            * (float)Math.Sin(cubicDir);
+                                            * (float)Math.Sin(newAngle);
 
 
                     Vector2 newgoalPos = Vector2.Zero;
@@ -1224,32 +1224,32 @@ public class VerletNode : AnimNode
 
     AnimNode LoadJoint(int jointNum, Scene parentScene)
     {
-        AnimNode alf = null;
+        AnimNode foundNode = null;
         if (jointNum > -1)
         {
-            parentScene.FindJoint(jointNum, ref alf);
+            parentScene.FindJoint(jointNum, ref foundNode);
         }
-        return alf;
+        return foundNode;
     }
 
     public void Load(ByteArray sr, float version, Scene parentScene, ContentManager contentMan)
     {
-        int j = ReadInt(sr);
-        AnimNode temp = LoadJoint(j, parentScene);
-        j = ReadInt(sr);
-        AnimNode temp2 = LoadJoint(j, parentScene);
-        j = ReadInt(sr);
-        AnimNode temp3 = LoadJoint(j, parentScene);
-        j = ReadInt(sr);
-        AnimNode temp4 = LoadJoint(j, parentScene);
-        j = ReadInt(sr);
-        AnimNode temp5 = LoadJoint(j, parentScene);
-        j = ReadInt(sr);
-        AnimNode temp6 = LoadJoint(j, parentScene);
+        int jointId = ReadInt(sr);
+        AnimNode bindNode = LoadJoint(jointId, parentScene);
+        jointId = ReadInt(sr);
+        AnimNode bindNodeTwo = LoadJoint(jointId, parentScene);
+        jointId = ReadInt(sr);
+        AnimNode startAnchorNode = LoadJoint(jointId, parentScene);
+        jointId = ReadInt(sr);
+        AnimNode endAnchorNode = LoadJoint(jointId, parentScene);
+        jointId = ReadInt(sr);
+        AnimNode startHeadingNode = LoadJoint(jointId, parentScene);
+        jointId = ReadInt(sr);
+        AnimNode endHeadingNode = LoadJoint(jointId, parentScene);
 
         // The ids are read in the saved order, but Bind takes them as start, start anchor, start
         // heading, end, end anchor, end heading, so they are reordered.
-        this.Bind((Joint)temp, (Joint)temp3, (Joint)temp5, (Joint)temp2, (Joint)temp4, (Joint)temp6);
+        this.Bind((Joint)bindNode, (Joint)startAnchorNode, (Joint)startHeadingNode, (Joint)bindNodeTwo, (Joint)endAnchorNode, (Joint)endHeadingNode);
 
         gravVec = ReadVector2(sr);
         pointLookForward = ReadInt(sr);
@@ -1271,34 +1271,34 @@ public class VerletNode : AnimNode
 
     public void Duplicate(AnimNode node)
     {
-        VerletNode tempnode = (VerletNode)node;
+        VerletNode sourceNode = (VerletNode)node;
 
         // This relies on each source joint's copyJustMade already pointing to its duplicate, so
         // the joints must be duplicated before this node.
-        BindJoint = GetJointDup(tempnode.BindJoint);
-        StartJointAnchor = GetJointDup(tempnode.StartJointAnchor);
-        StartJointHeading = GetJointDup(tempnode.StartJointHeading);
-        BindJointTwo = GetJointDup(tempnode.BindJointTwo);
-        EndJointAnchor = GetJointDup(tempnode.EndJointAnchor);
-        EndJointHeading = GetJointDup(tempnode.EndJointHeading);
+        BindJoint = GetJointDup(sourceNode.BindJoint);
+        StartJointAnchor = GetJointDup(sourceNode.StartJointAnchor);
+        StartJointHeading = GetJointDup(sourceNode.StartJointHeading);
+        BindJointTwo = GetJointDup(sourceNode.BindJointTwo);
+        EndJointAnchor = GetJointDup(sourceNode.EndJointAnchor);
+        EndJointHeading = GetJointDup(sourceNode.EndJointHeading);
 
-        gravVec = tempnode.gravVec;
-        bendFactor = tempnode.bendFactor;
-        damping = tempnode.damping;
-        gravVec = tempnode.gravVec;
-        imposeAngleConstraints = tempnode.imposeAngleConstraints;
-        pointLookForward = tempnode.pointLookForward;
-        scale = tempnode.scale;
-        startAttach = tempnode.startAttach;
-        startHeadingNum = tempnode.startHeadingNum;
-        endHeadingNum = tempnode.endHeadingNum;
+        gravVec = sourceNode.gravVec;
+        bendFactor = sourceNode.bendFactor;
+        damping = sourceNode.damping;
+        gravVec = sourceNode.gravVec;
+        imposeAngleConstraints = sourceNode.imposeAngleConstraints;
+        pointLookForward = sourceNode.pointLookForward;
+        scale = sourceNode.scale;
+        startAttach = sourceNode.startAttach;
+        startHeadingNum = sourceNode.startHeadingNum;
+        endHeadingNum = sourceNode.endHeadingNum;
 
-        startOldPos = tempnode.startOldPos;
-        endOldPos = tempnode.endOldPos;
+        startOldPos = sourceNode.startOldPos;
+        endOldPos = sourceNode.endOldPos;
 
         // The arrays are sized from the source and then filled point by point from its state,
         // rather than rebuilt from joint positions.
-        pointMax = tempnode.pointMax;
+        pointMax = sourceNode.pointMax;
 
         pointList = new Vector2[pointMax];
         oldPointList = new Vector2[pointMax];
@@ -1314,48 +1314,48 @@ public class VerletNode : AnimNode
         {
             for (int i = 0; i < pointMax; ++i)
             {
-                pointList[i] = tempnode.pointList[i];
-                oldPointList[i] = tempnode.oldPointList[i];
+                pointList[i] = sourceNode.pointList[i];
+                oldPointList[i] = sourceNode.oldPointList[i];
                 tempJoint.SetVerletChain(this, i);
                 Joint oldJoint = tempJoint;
                 tempJoint = (Joint)tempJoint.StartChild;
                 if (tempJoint != null)
                 {
-                    angleOffset[i] = tempnode.angleOffset[i];
-                    segmentLength[i] = tempnode.segmentLength[i];
+                    angleOffset[i] = sourceNode.angleOffset[i];
+                    segmentLength[i] = sourceNode.segmentLength[i];
                 }
-                angleLimitMax[i] = tempnode.angleLimitMax[i];
-                angleLimitMin[i] = tempnode.angleLimitMin[i];
-                angleLimitSign[i] = tempnode.angleLimitSign[i];
+                angleLimitMax[i] = sourceNode.angleLimitMax[i];
+                angleLimitMin[i] = sourceNode.angleLimitMin[i];
+                angleLimitSign[i] = sourceNode.angleLimitSign[i];
             }
         }
     }
 
     public void Copy(Scene parentScene, AnimNode node)
     {
-        VerletNode tempnode = (VerletNode)node;
+        VerletNode sourceNode = (VerletNode)node;
         // Joints are looked up in the target scene by the source ids. Bind then rebuilds the point
         // state from the new joints, and only the settings and limits are copied.
-        Bind(GetJointCopy(tempnode.BindJoint, parentScene), GetJointCopy(tempnode.StartJointAnchor,
-            parentScene), GetJointCopy(tempnode.StartJointHeading, parentScene),
-            GetJointCopy(tempnode.BindJointTwo, parentScene), GetJointCopy(tempnode.EndJointAnchor, 
-            parentScene), GetJointCopy(tempnode.EndJointHeading, parentScene));
+        Bind(GetJointCopy(sourceNode.BindJoint, parentScene), GetJointCopy(sourceNode.StartJointAnchor,
+            parentScene), GetJointCopy(sourceNode.StartJointHeading, parentScene),
+            GetJointCopy(sourceNode.BindJointTwo, parentScene), GetJointCopy(sourceNode.EndJointAnchor, 
+            parentScene), GetJointCopy(sourceNode.EndJointHeading, parentScene));
 
-        bendFactor = tempnode.bendFactor;
-        damping = tempnode.damping;
-        gravVec = tempnode.gravVec;
-        imposeAngleConstraints = tempnode.imposeAngleConstraints;
-        pointLookForward = tempnode.pointLookForward;
-        scale = tempnode.scale;
-        startAttach = tempnode.startAttach;
-        startHeadingNum = tempnode.startHeadingNum;
-        endHeadingNum = tempnode.endHeadingNum;
+        bendFactor = sourceNode.bendFactor;
+        damping = sourceNode.damping;
+        gravVec = sourceNode.gravVec;
+        imposeAngleConstraints = sourceNode.imposeAngleConstraints;
+        pointLookForward = sourceNode.pointLookForward;
+        scale = sourceNode.scale;
+        startAttach = sourceNode.startAttach;
+        startHeadingNum = sourceNode.startHeadingNum;
+        endHeadingNum = sourceNode.endHeadingNum;
 
         for (int i = 0; i < pointMax; ++i)
         {
-            angleLimitMin[i] = tempnode.angleLimitMin[i];
-            angleLimitMax[i] = tempnode.angleLimitMax[i];
-            angleLimitSign[i] = tempnode.angleLimitSign[i];
+            angleLimitMin[i] = sourceNode.angleLimitMin[i];
+            angleLimitMax[i] = sourceNode.angleLimitMax[i];
+            angleLimitSign[i] = sourceNode.angleLimitSign[i];
         }
     }
 
