@@ -793,8 +793,8 @@ namespace SpriteSystem
             {
                 // The name is still read and thrown away so that the fields after it stay aligned
                 // in the stream.
-                int jHur = 0;
-                AnimNode.ReadBytes(sr, ref jHur);
+                int bytesRead = 0;
+                AnimNode.ReadBytes(sr, ref bytesRead);
             }
             this.DrawOn = AnimNode.ReadBool(sr);
 
