@@ -426,8 +426,7 @@ public class Skeleton : AnimNode
 
                 if (drawNode.refPoseJoint != null)
                 {
-                    Joint joint = drawNode;
-                    joint.UpdateInfoFromAnimRefPose(newJInfo, frameNum, jointStaticIndex);
+                    drawNode.UpdateInfoFromAnimRefPose(newJInfo, frameNum, jointStaticIndex);
                 }
                 else
                 {
@@ -464,8 +463,7 @@ public class Skeleton : AnimNode
                 JointSpaceInfo newJInfo = JointSpaceInfo.jointStatics[jointStaticIndex].AllocateRecursivePosUpdateInfoArray(jInfo, jointStaticIndex);
 
                 // Update with animation
-                Joint joint = drawNode;
-                joint.UpdateInfoFromAnim(newJInfo, frameNum, layeredFrameNum, animBlend, jointStaticIndex);
+                drawNode.UpdateInfoFromAnim(newJInfo, frameNum, layeredFrameNum, animBlend, jointStaticIndex);
 
                 // A joint driven by a chain takes its position and angle from the chain, so its
                 // children follow the simulated rope and not the animation.
@@ -929,8 +927,7 @@ public class Skeleton : AnimNode
                     AnimNode.RecursiveFindNodeById(JointStart, readJointId, ref findJoint); // joint id stored in channel list
                     if (findJoint != null)
                     {
-                        Joint foundJoint = ((Joint)findJoint);
-                        foundJoint.ChannelList.LoadSearch(sr, version, contentMan);
+                        ((Joint)findJoint).ChannelList.LoadSearch(sr, version, contentMan);
                     }
                     else
                     {
