@@ -327,8 +327,8 @@ public class Skeleton : AnimNode
     {
         AnimNode joint = null;
         // The starting distance is large so that any joint is closer.
-        float closestPos = float.MaxValue;
-        AnimNode.RecursiveFindClosestById(JointStart, testPos, ref closestPos, ref joint);
+        float closeDistSqrd = float.MaxValue;
+        AnimNode.RecursiveFindClosestById(JointStart, testPos, ref closeDistSqrd, ref joint);
         return (Joint)joint;
     }
 
@@ -802,19 +802,19 @@ public class Skeleton : AnimNode
     public void SaveVerlet(FileStream fs, float version)
     {
         int vNodeCount = 0;
-        AnimNode temp = verletNodes;
-        while (temp != null)
+        AnimNode vNode = verletNodes;
+        while (vNode != null)
         {
             vNodeCount++;
-            temp = temp.Next;
+            vNode = vNode.Next;
         }
         AnimNode.AddTextLine(fs, vNodeCount.ToString());
 
-        temp = verletNodes;
-        while (temp != null)
+        vNode = verletNodes;
+        while (vNode != null)
         {
-            temp.Save(fs, version);
-            temp = temp.Next;
+            vNode.Save(fs, version);
+            vNode = vNode.Next;
         }
     }
 
