@@ -72,7 +72,7 @@ public class JointSpaceInfo
     public JointSpaceInfo(Joint pJoint)
     {
 
-        Set((AnimNode)pJoint);
+        Set(pJoint);
     }
 
     public JointSpaceInfo(JointSpaceInfo info)
@@ -248,8 +248,7 @@ public class JointSpaceInfo
     /// </summary>
     public void AddInfoNew(Joint pJoint, JointSpaceInfo newInfo)
     {
-        float resultAngle = angle;
-        Vector2 rotatedVector = MathHelp.RotateVector(newInfo.pos, resultAngle);
+        Vector2 rotatedVector = MathHelp.RotateVector(newInfo.pos, angle);
         if (pJoint.IsJointStart == false)
         {
             rotatedVector.X *= scale.X;
