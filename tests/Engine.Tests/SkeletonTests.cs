@@ -33,7 +33,7 @@ public class SkeletonTests
     /// </summary>
     public static ByteArray SaveAndRead(ByteArray into, Action<FileStream> save)
     {
-        string path = Path.Combine(Path.GetTempPath(), "h4_" + Guid.NewGuid() + ".txt");
+        string path = Path.Combine(Path.GetTempPath(), "skel_" + Guid.NewGuid() + ".txt");
         using (FileStream fs = File.Create(path))
         {
             save(fs);
