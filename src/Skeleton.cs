@@ -327,8 +327,8 @@ public class Skeleton : AnimNode
     {
         AnimNode joint = null;
         // The starting distance is large so that any joint is closer.
-        float closestPos = float.MaxValue;
-        AnimNode.RecursiveFindClosestById(JointStart, testPos, ref closestPos, ref joint);
+        float closeDistSqrd = float.MaxValue;
+        AnimNode.RecursiveFindClosestById(JointStart, testPos, ref closeDistSqrd, ref joint);
         return (Joint)joint;
     }
 
@@ -426,8 +426,7 @@ public class Skeleton : AnimNode
 
                 if (drawNode.refPoseJoint != null)
                 {
-                    Joint joint = drawNode;
-                    joint.UpdateInfoFromAnimRefPose(newJInfo, frameNum, jointStaticIndex);
+                    drawNode.UpdateInfoFromAnimRefPose(newJInfo, frameNum, jointStaticIndex);
                 }
                 else
                 {
@@ -464,8 +463,7 @@ public class Skeleton : AnimNode
                 JointSpaceInfo newJInfo = JointSpaceInfo.jointStatics[jointStaticIndex].AllocateRecursivePosUpdateInfoArray(jInfo, jointStaticIndex);
 
                 // Update with animation
-                Joint joint = drawNode;
-                joint.UpdateInfoFromAnim(newJInfo, frameNum, layeredFrameNum, animBlend, jointStaticIndex);
+                drawNode.UpdateInfoFromAnim(newJInfo, frameNum, layeredFrameNum, animBlend, jointStaticIndex);
 
                 // A joint driven by a chain takes its position and angle from the chain, so its
                 // children follow the simulated rope and not the animation.
@@ -804,19 +802,19 @@ public class Skeleton : AnimNode
     public void SaveVerlet(FileStream fs, float version)
     {
         int vNodeCount = 0;
-        AnimNode temp = verletNodes;
-        while (temp != null)
+        AnimNode vNode = verletNodes;
+        while (vNode != null)
         {
             vNodeCount++;
-            temp = temp.Next;
+            vNode = vNode.Next;
         }
         AnimNode.AddTextLine(fs, vNodeCount.ToString());
 
-        temp = verletNodes;
-        while (temp != null)
+        vNode = verletNodes;
+        while (vNode != null)
         {
-            temp.Save(fs, version);
-            temp = temp.Next;
+            vNode.Save(fs, version);
+            vNode = vNode.Next;
         }
     }
 
@@ -929,8 +927,7 @@ public class Skeleton : AnimNode
                     AnimNode.RecursiveFindNodeById(JointStart, readJointId, ref findJoint); // joint id stored in channel list
                     if (findJoint != null)
                     {
-                        Joint foundJoint = ((Joint)findJoint);
-                        foundJoint.ChannelList.LoadSearch(sr, version, contentMan);
+                        ((Joint)findJoint).ChannelList.LoadSearch(sr, version, contentMan);
                     }
                     else
                     {
