@@ -71,8 +71,7 @@ public class AnimChannelList
     {
         if (head != null)
         {
-            AnimChannelNode node = head.DeleteFrame(newFrameNum);
-            return node;
+            return head.DeleteFrame(newFrameNum);
         }
         return null;
     }
@@ -82,14 +81,14 @@ public class AnimChannelList
     /// </summary>
     public bool CopyFrame(float newFrameNum,ref AnimChannelNode destNode)
     {
-        bool fpack = false;
+        bool copied = false;
 
         if (head != null)
         {
-            fpack |= head.CopyFrame(newFrameNum,ref destNode);
+            copied |= head.CopyFrame(newFrameNum,ref destNode);
         }
 
-        return fpack;
+        return copied;
     }
 
     public bool FrameExists(float newFrameNum)
@@ -240,10 +239,10 @@ public class AnimChannelList
     /// </summary>
     public void Save(FileStream fs, float version)
     {
-        bool fpack = (head != null);
-        AnimNode.AddTextLine(fs, fpack.ToString());
+        bool hasChannel = (head != null);
+        AnimNode.AddTextLine(fs, hasChannel.ToString());
         AnimNode.AddTextLine(fs, jointId.ToString());
-        if (fpack == true)
+        if (hasChannel == true)
         {
             head.Save(fs, version);
         }
@@ -254,9 +253,9 @@ public class AnimChannelList
     /// </summary>
     public static bool LoadHeader(ByteArray sr, float version, ContentManager contentMan, ref int jointId)
     {
-        bool fpack = AnimNode.ReadBool(sr);
+        bool hasChannel = AnimNode.ReadBool(sr);
         jointId = AnimNode.ReadInt(sr);
-        return fpack;
+        return hasChannel;
     }
 
     /// <summary>
@@ -270,11 +269,11 @@ public class AnimChannelList
 
     public void Load(ByteArray sr, float version,ContentManager contentMan)
     {
-        bool fpack = AnimNode.ReadBool(sr);
+        bool hasChannel = AnimNode.ReadBool(sr);
         this.jointId = AnimNode.ReadInt(sr);
 
         // When the flag is false, head keeps whatever it held before.
-        if (fpack == true)
+        if (hasChannel == true)
         {
             head = new AnimChannel(this);
             head.Load(sr, version,contentMan);
