@@ -234,26 +234,26 @@ public class AnimChannel
     public void CalcTangents(int changedFrame)
     {
         AnimChannelNode checkNode = nodeHead;
-        AnimChannelNode prevNode = null;
+        AnimChannelNode firstNode = null;
 
         while (checkNode != null)
         {
             bool updated = false;
-            AnimChannelNode nexNode2 = checkNode.Next;
+            AnimChannelNode nextNode = checkNode.Next;
             if (checkNode.FrameNum >= 1)
             {
-                if (prevNode == null)
+                if (firstNode == null)
                 {
-                    prevNode = checkNode;
+                    firstNode = checkNode;
                 }
 
-                if (nexNode2 == null)
+                if (nextNode == null)
                 {
-                    nexNode2 = prevNode;
+                    nextNode = firstNode;
                 }
 
                 if (checkNode.FrameNum == changedFrame || checkNode.tangentsUpdatted == false
-                    || (nexNode2 != null && nexNode2.FrameNum == changedFrame)
+                    || (nextNode != null && nextNode.FrameNum == changedFrame)
                     || (checkNode.Prev ?? nodeTail).FrameNum == changedFrame)
                 {
                     // All 10 value types are levelled; the same count is used in Save and Load.
