@@ -257,7 +257,7 @@ public class AnimChannel
                     || (checkNode.Prev ?? nodeTail).FrameNum == changedFrame)
                 {
                     // All 10 value types are levelled; the same count is used in Save and Load.
-                    for (int i = 0; i < 10; i++)
+                    for (int i = 0; i < (int)JointSpaceInfo.InfoType.MAX; i++)
                     {
                         LevelTangent(checkNode, (JointSpaceInfo.InfoType)i);
                     }
@@ -520,7 +520,7 @@ public class AnimChannel
     public void Save(FileStream fs, float version)
     {
         AnimChannelNode checkNode = nodeHead;
-        bool[] infoTypeExists = new bool[10];
+        bool[] infoTypeExists = new bool[(int)JointSpaceInfo.InfoType.MAX];
         int i;
         for (i = 0; i < infoTypeExists.Length; i++)
         {
@@ -585,7 +585,7 @@ public class AnimChannel
                 channel.AddNode(i, JointSpaceInfo.animChannelLoad_zeroInfo, null);
             }
         }
-        for (int i = 0; i < 10; i++)
+        for (int i = 0; i < (int)JointSpaceInfo.InfoType.MAX; i++)
         {
             JointSpaceInfo.InfoType iType = (JointSpaceInfo.InfoType)i;
             bool exists = AnimNode.ReadBool(sr); //exists
@@ -634,7 +634,7 @@ public class AnimChannel
             AddNode(i, JointSpaceInfo.animChannelLoad_zeroInfo, null);
         }
 
-        for (int i = 0; i < 10; i++)
+        for (int i = 0; i < (int)JointSpaceInfo.InfoType.MAX; i++)
         {
             JointSpaceInfo.InfoType iType = (JointSpaceInfo.InfoType)i;
             bool exists = AnimNode.ReadBool(sr); //exists
