@@ -847,7 +847,7 @@ public class AnimNode
 
         Vector2 offset = new Vector2(dotSize, 0.0f);
         Vector2 dirVec = connectNode.drawInfo.pos - DrawPos;
-        float angle = (float)(Math.Atan2((double)dirVec.Y, (double)dirVec.X) + (Math.PI / 2.0));
+        float angle = (float)(Math.Atan2(dirVec.Y, dirVec.X) + (Math.PI / 2.0));
         offset = MathHelp.RotateVector(offset, angle);
         ddraw.DrawLine(offset + DrawPos, connectNode.drawInfo.pos, drawColor);
         Vector2 offsetR = MathHelp.RotateVector(offset, (float)(Math.PI));
@@ -1328,7 +1328,7 @@ public class AnimNode
         // For "1.5E+02", FindExponent gives 2 and cuts the text at 'E', so 1.5 * 100 = 150.
         if (exponent != 1)
         {
-            scaleVal = (float)Math.Pow(10, (float)exponent);
+            scaleVal = (float)Math.Pow(10, exponent);
             retVal *= scaleVal;
         }
 
