@@ -20,12 +20,12 @@ public class NodeNumber
         int index = tempName.IndexOf(mark);
         if (index > -1)
         {
-            string c = tempName.Substring(index + markLength);
-            c = c.ToLower();
-            char[] d = c.ToCharArray();
-            for (int i = 0; i < d.Length; i++)
+            string suffix = tempName.Substring(index + markLength);
+            suffix = suffix.ToLower();
+            char[] suffixChars = suffix.ToCharArray();
+            for (int i = 0; i < suffixChars.Length; i++)
             {
-                if (d[i] >= 'a' && d[i] <= 'z')
+                if (suffixChars[i] >= 'a' && suffixChars[i] <= 'z')
                 {
                     return 1;
                 }
@@ -33,7 +33,7 @@ public class NodeNumber
 
             try
             {
-                ret = Convert.ToInt32(c);
+                ret = Convert.ToInt32(suffix);
             }
             catch (Exception)
             {
