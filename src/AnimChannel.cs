@@ -234,30 +234,30 @@ public class AnimChannel
     public void CalcTangents(int changedFrame)
     {
         AnimChannelNode checkNode = nodeHead;
-        AnimChannelNode prevNode = null;
+        AnimChannelNode firstNode = null;
 
         while (checkNode != null)
         {
             bool updated = false;
-            AnimChannelNode nexNode2 = checkNode.Next;
+            AnimChannelNode nextNode = checkNode.Next;
             if (checkNode.FrameNum >= 1)
             {
-                if (prevNode == null)
+                if (firstNode == null)
                 {
-                    prevNode = checkNode;
+                    firstNode = checkNode;
                 }
 
-                if (nexNode2 == null)
+                if (nextNode == null)
                 {
-                    nexNode2 = prevNode;
+                    nextNode = firstNode;
                 }
 
                 if (checkNode.FrameNum == changedFrame || checkNode.tangentsUpdatted == false
-                    || (nexNode2 != null && nexNode2.FrameNum == changedFrame)
+                    || (nextNode != null && nextNode.FrameNum == changedFrame)
                     || (checkNode.Prev ?? nodeTail).FrameNum == changedFrame)
                 {
                     // All 10 value types are levelled; the same count is used in Save and Load.
-                    for (int i = 0; i < 10; i++)
+                    for (int i = 0; i < (int)JointSpaceInfo.InfoType.MAX; i++)
                     {
                         LevelTangent(checkNode, (JointSpaceInfo.InfoType)i);
                     }
@@ -520,7 +520,7 @@ public class AnimChannel
     public void Save(FileStream fs, float version)
     {
         AnimChannelNode checkNode = nodeHead;
-        bool[] infoTypeExists = new bool[10];
+        bool[] infoTypeExists = new bool[(int)JointSpaceInfo.InfoType.MAX];
         int i;
         for (i = 0; i < infoTypeExists.Length; i++)
         {
@@ -585,7 +585,7 @@ public class AnimChannel
                 channel.AddNode(i, JointSpaceInfo.animChannelLoad_zeroInfo, null);
             }
         }
-        for (int i = 0; i < 10; i++)
+        for (int i = 0; i < (int)JointSpaceInfo.InfoType.MAX; i++)
         {
             JointSpaceInfo.InfoType iType = (JointSpaceInfo.InfoType)i;
             bool exists = AnimNode.ReadBool(sr); //exists
@@ -634,7 +634,7 @@ public class AnimChannel
             AddNode(i, JointSpaceInfo.animChannelLoad_zeroInfo, null);
         }
 
-        for (int i = 0; i < 10; i++)
+        for (int i = 0; i < (int)JointSpaceInfo.InfoType.MAX; i++)
         {
             JointSpaceInfo.InfoType iType = (JointSpaceInfo.InfoType)i;
             bool exists = AnimNode.ReadBool(sr); //exists
