@@ -78,24 +78,24 @@ public class QuadOneJoint : Quad
     public override void DuplicateBind(AnimNode source, Joint oldJoint)
     {
         //Assume we got bound alreacy
-        QuadOneJoint traumasAwakens = (QuadOneJoint)source;
+        QuadOneJoint sourceQuad = (QuadOneJoint)source;
         // The copy stays bound to the source's joint, not to a duplicated one.
-        this.bindJoint = traumasAwakens.BindJoint;
+        this.bindJoint = sourceQuad.BindJoint;
 
         //Just set our image diff to his
         for (int i = 0; i < 1; i++)
         {
             vertOffset[i].joint = bindJoint;
-            vertOffset[i].pos = traumasAwakens.vertOffset[i].pos;
-            vertOffset[i].angle = traumasAwakens.vertOffset[i].angle;
-            vertOffset[i].scale = traumasAwakens.vertOffset[i].scale;
-            vertOffset[i].tint = traumasAwakens.vertOffset[i].tint;
-            vertOffset[i].alpha = traumasAwakens.vertOffset[i].alpha;
+            vertOffset[i].pos = sourceQuad.vertOffset[i].pos;
+            vertOffset[i].angle = sourceQuad.vertOffset[i].angle;
+            vertOffset[i].scale = sourceQuad.vertOffset[i].scale;
+            vertOffset[i].tint = sourceQuad.vertOffset[i].tint;
+            vertOffset[i].alpha = sourceQuad.vertOffset[i].alpha;
         }//for i
 
-        pos = traumasAwakens.pos;
-        tint = traumasAwakens.tint;
-        alpha = traumasAwakens.alpha;
+        pos = sourceQuad.pos;
+        tint = sourceQuad.tint;
+        alpha = sourceQuad.alpha;
     }//DuplicateBind
 
     public override void Unbind()
@@ -169,63 +169,63 @@ public class QuadOneJoint : Quad
         if (checkSize < 16)
         {
             //Our texture will by scaled up to 16
-            setScale = (float)checkSize / (float)16;
+            setScale = (float)checkSize / 16;
             return;
         }//if < 16
 
         if (checkSize < 32)
         {
             //Our texture will by scaled up to 32
-            setScale = (float)checkSize / (float)32;
+            setScale = (float)checkSize / 32;
             return;
         }//if < 32
 
         if (checkSize < 64)
         {
             //Our texture will by scaled up to 64
-            setScale = (float)checkSize / (float)64;
+            setScale = (float)checkSize / 64;
             return;
         }//if < 64
 
         if (checkSize < 128)
         {
             //Our texture will by scaled up to 128
-            setScale = (float)checkSize / (float)128;
+            setScale = (float)checkSize / 128;
             return;
         }//if < 128
 
         if (checkSize < 256)
         {
             //Our texture will by scaled up to 256
-            setScale = (float)checkSize / (float)256;
+            setScale = (float)checkSize / 256;
             return;
         }//if < 256
 
         if (checkSize < 512)
         {
             //Our texture will by scaled up to 512
-            setScale = (float)checkSize / (float)512;
+            setScale = (float)checkSize / 512;
             return;
         }//if < 512
 
         if (checkSize < 1024)
         {
             //Our texture will by scaled up to 1024
-            setScale = (float)checkSize / (float)1024;
+            setScale = (float)checkSize / 1024;
             return;
         }//if < 1024
 
         if (checkSize < 2048)
         {
             //Our texture will by scaled up to 2048
-            setScale = (float)checkSize / (float)2048;
+            setScale = (float)checkSize / 2048;
             return;
         }//if < 2048
 
         if (checkSize < 4096)
         {
             //Our texture will by scaled up to 4096
-            setScale = (float)checkSize / (float)4096;
+            setScale = (float)checkSize / 4096;
             return;
         }//if < 4096
     }//FindIntelScale
