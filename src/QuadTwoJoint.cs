@@ -295,9 +295,9 @@ public class QuadTwoJoint : Quad
     public override void DuplicateBind(AnimNode source, Joint oldJoint, Joint oldJointTwo)
     {
         //Assume we got bound alreacy
-        QuadTwoJoint traumasAwakens = (QuadTwoJoint)source;
+        QuadTwoJoint sourceQuad = (QuadTwoJoint)source;
         // Keeps the source's own joints, so the copy follows the same skeleton.
-        DuplicateBindInternal(source, traumasAwakens.BindJoint, traumasAwakens.BindJointTwo );
+        DuplicateBindInternal(source, sourceQuad.BindJoint, sourceQuad.BindJointTwo );
     }//DuplicateBind
 
     public override void DuplicateBindWithinTree(AnimNode source, Joint oldJoint, Joint oldJointTwo)
@@ -313,18 +313,18 @@ public class QuadTwoJoint : Quad
     private void DuplicateBindInternal(AnimNode source, Joint useJointOne, Joint useJointTwo)
     {
         //Assume we got bound alreacy
-        QuadTwoJoint traumasAwakens = (QuadTwoJoint)source;
+        QuadTwoJoint sourceQuad = (QuadTwoJoint)source;
         bindJoint = useJointOne;
         if (useJointTwo != null)
             bindJointTwo = useJointTwo;
 
         for (int i = 0; i < 1; i++)
         {
-            vertOffset[i].pos = traumasAwakens.vertOffset[i].pos;
-            vertOffset[i].angle = traumasAwakens.vertOffset[i].angle;
-            vertOffset[i].scale = traumasAwakens.vertOffset[i].scale;
-            vertOffset[i].tint = traumasAwakens.vertOffset[i].tint;
-            vertOffset[i].alpha = traumasAwakens.vertOffset[i].alpha;
+            vertOffset[i].pos = sourceQuad.vertOffset[i].pos;
+            vertOffset[i].angle = sourceQuad.vertOffset[i].angle;
+            vertOffset[i].scale = sourceQuad.vertOffset[i].scale;
+            vertOffset[i].tint = sourceQuad.vertOffset[i].tint;
+            vertOffset[i].alpha = sourceQuad.vertOffset[i].alpha;
 
             //See if we need to replace the joint from the source
             if (vertOffset[i].joint == source.BindJoint)
@@ -333,9 +333,9 @@ public class QuadTwoJoint : Quad
                 vertOffset[i].joint = useJointTwo;
         }//for i
 
-        pos = traumasAwakens.pos;
-        tint = traumasAwakens.tint;
-        alpha = traumasAwakens.alpha;
+        pos = sourceQuad.pos;
+        tint = sourceQuad.tint;
+        alpha = sourceQuad.alpha;
     }//DuplicateBindInternal
 
     public override void Unbind()
@@ -374,7 +374,7 @@ public class QuadTwoJoint : Quad
         {
             if (BindJoint == null)
             {
-                Vector2 plus = scale * new Vector2((float)(this.sourceRect.Width / 2), (float)(this.sourceRect.Height / 2));
+                Vector2 plus = scale * new Vector2(this.sourceRect.Width / 2, this.sourceRect.Height / 2);
                 // The outline works from the last vertex position computed before the camera, zoom
                 // removed, and shifted by half the scaled size; the Y is negated because screen Y
                 // runs down.
@@ -404,7 +404,7 @@ public class QuadTwoJoint : Quad
     {
         if (DrawOn == true)
         {
-            Vector2 plus = scale * new Vector2((float)(this.sourceRect.Width / 2), (float)(this.sourceRect.Height / 2));
+            Vector2 plus = scale * new Vector2(this.sourceRect.Width / 2, this.sourceRect.Height / 2);
             ddraw.DrawRect(preCamDrawVertPos[0] / Editor.camInfo.Zoom + MathHelp.RotateVector(new Vector2(plus.X, -plus.Y), angle),
                 plus.X, plus.Y,
                 angle,
@@ -417,7 +417,6 @@ public class QuadTwoJoint : Quad
     public override void SetVerts(Vector2 ofsPos, float zoom)
     {
         Vector2 drawPos = Pos;
-        Vector2 drawHalfSize = halfSize;
 
         //Project us back by how far our sclae is (so we draw consistently no matter how far we are scaled in the world)
         ofsPos = AnimNode.DepthMod(ofsPos, staticDepth, staticDepthY);
