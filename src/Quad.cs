@@ -182,12 +182,12 @@ public class Quad : AnimNode
           public override Vector3 Tint{
              get {
                   if (bindJoint != null)
-                  {   Vector3 mult;   
+                  {   Vector3 sum;   
                       // When bound, tint, each colour channel and Alpha are the local value plus
                       // the joint's value. All of their setters ignore writes while a joint is
                       // bound.
-                      Vector3.Add(ref tint, ref bindJoint.drawInfo.tint, out mult);
-                      return mult; 
+                      Vector3.Add(ref tint, ref bindJoint.drawInfo.tint, out sum);
+                      return sum; 
                   }
                   else
                   {   return tint;}
@@ -420,7 +420,7 @@ public class Quad : AnimNode
                 { 
                     texture = value;
                     // The effect texture is assigned only once a shared effect exists.
-                    if ((object)sharedEffect != null) {
+                    if (sharedEffect != null) {
                     AssignEffectTexture(texture); }
                     
                     if (value != null)
@@ -595,8 +595,7 @@ public class Quad : AnimNode
             // Override me for different behavior
             public virtual void SetVertsDynamics(Vector2[] startVerts, Vector3 useTint, float useAlpha, Vector2 ofsPos, float zoom)
             {
-                Vector2 scale = Pos;
-                Vector2 radiusHalfSize = halfSize;
+                Vector2 drawPos = Pos;
 
                 // The camera offset passes through AnimNode.DepthMod before it is added, so the
                 // shift applied here can differ from camInfo.Pos.
@@ -624,10 +623,10 @@ public class Quad : AnimNode
             baseTint.Y = MathHelper.Clamp(baseTint.Y, 0, 1);
             baseTint.Z = MathHelper.Clamp(baseTint.Z, 0, 1);
             useAlpha = MathHelper.Clamp(useAlpha, 0, 1);
-            uint red = (uint)(baseTint.X * (float)0xFF);
-            uint green = (uint)(baseTint.Y * (float)0xFF);
-            uint blue = (uint)(baseTint.Z * (float)0xFF);
-            uint alpha = (uint)(useAlpha * (float)0xFF);
+            uint red = (uint)(baseTint.X * 0xFF);
+            uint green = (uint)(baseTint.Y * 0xFF);
+            uint blue = (uint)(baseTint.Z * 0xFF);
+            uint alpha = (uint)(useAlpha * 0xFF);
             // Packs the clamped bytes as Color keeps them: alpha in bits 24-31, blue 16-23, green
             // 8-15 and red 0-7. Example: tint (1, 0.5, 0) with alpha 1 gives 255, 127, 0, 255 and
             // packed value 0xFF007FFF; the 127 comes from truncating 127.5.
@@ -835,7 +834,7 @@ public class Quad : AnimNode
                 float useAlpha = Alpha;
 
                     Vector2 useScale = spriteScale;
-                    SpriteEffects spriteHorizFlip = SpriteEffects.None;
+                    SpriteEffects spriteFlip = SpriteEffects.None;
                     Vector2 offset = Vector2.Zero;
 
                     // Only a single negative axis is turned into a flip. The scale is made
@@ -844,13 +843,13 @@ public class Quad : AnimNode
                     // SpriteBatch unchanged.
                     if (spriteScale.X < 0 && spriteScale.Y >= 0)
                     {
-                        spriteHorizFlip = SpriteEffects.FlipHorizontally;
+                        spriteFlip = SpriteEffects.FlipHorizontally;
                         useScale.X = -useScale.X;
                         offset = new Vector2(this.sourceRect.Width, 0);
                     }
                     if (spriteScale.X >= 0 && spriteScale.Y < 0)
                     {
-                        spriteHorizFlip = SpriteEffects.FlipVertically;
+                        spriteFlip = SpriteEffects.FlipVertically;
                         useScale.Y = -useScale.Y;
                         offset = new Vector2(0, this.sourceRect.Height);
                     }
@@ -858,7 +857,7 @@ public class Quad : AnimNode
                     // A quad whose texture failed to load draws nothing.
                     if (texture != null)
                     {
-                        LowGame.spriteBatch.Draw(texture, spritePos, sourceRect, new Color(useTint.X, useTint.Y, useTint.Z, useAlpha), spriteAngle, offset, useScale, spriteHorizFlip, 0);
+                        LowGame.spriteBatch.Draw(texture, spritePos, sourceRect, new Color(useTint.X, useTint.Y, useTint.Z, useAlpha), spriteAngle, offset, useScale, spriteFlip, 0);
                     }
 
                 SetEffectPassOn(graphics);
@@ -938,9 +937,9 @@ public class Quad : AnimNode
             // reads them only when the stored joint id is not -1.
             if (bindJoint != null)
               {
-                  int l = (int)VERT_ORDER.MAX;
-                  AddTextLine(fs, l.ToString() );
-                  for (int i = 0; i < l; i++)
+                  int numVerts = (int)VERT_ORDER.MAX;
+                  AddTextLine(fs, numVerts.ToString() );
+                  for (int i = 0; i < numVerts; i++)
                   {
                       vertOffset[i].Save(fs, version);
                   }
@@ -973,7 +972,7 @@ public class Quad : AnimNode
                 }
             }
 
-            textureIndex = (int)ReadInt(sr);
+            textureIndex = ReadInt(sr);
             // Angle is written to the field directly, but Scale, colour and Alpha use setters that
             // drop the value if a joint is already bound.
             angle = ReadFloat(sr);
