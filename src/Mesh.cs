@@ -43,7 +43,7 @@ using Microsoft.Xna.Framework.Graphics;
 
                 if (path == oldTextureName)
                 {
-                    Vector2 mag = new Vector2((float)oldTexture.Width / (float)newTexture.Width, (float)oldTexture.Height / (float)newTexture.Height);
+                    Vector2 mag = new Vector2((float)oldTexture.Width / newTexture.Width, (float)oldTexture.Height / newTexture.Height);
 
                     sQuad.IgnoreBindingMultiplyScale(mag);
 
@@ -376,15 +376,15 @@ using Microsoft.Xna.Framework.Graphics;
 
             newQuad.Load(sr, version, contentMan);
 
-            string textString = ParentScene.GetSkinPath(newQuad.TextureIndex);
+            string textureName = ParentScene.GetSkinPath(newQuad.TextureIndex);
 
             if (contentMan != null)
             {
-                newQuad.LoadTextureContent(ParentScene.editor.graphics, contentMan, ParentScene.editor.fileMan.GetFullTextureFileName(textString), textString, ParentScene.editor.fileMan);
+                newQuad.LoadTextureContent(ParentScene.editor.graphics, contentMan, ParentScene.editor.fileMan.GetFullTextureFileName(textureName), textureName, ParentScene.editor.fileMan);
             }
             else
             {
-                newQuad.LoadTexture(ParentScene.editor.graphics, contentMan, ParentScene.editor.fileMan.GetFullTextureFileName(textString), textString, ParentScene.editor.fileMan);
+                newQuad.LoadTexture(ParentScene.editor.graphics, contentMan, ParentScene.editor.fileMan.GetFullTextureFileName(textureName), textureName, ParentScene.editor.fileMan);
             }
 
             if (newQuad.LoadedBindJointTwoId != -1 && newQuad.LoadedBindJointId != -1)
