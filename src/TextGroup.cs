@@ -42,8 +42,7 @@ public class TextGroup : AnimNode
 
         // Only ONE_JOINT nodes are rebuilt; any other type leaves newTextNode null and GameCopy
         // throws.
-        NodeType type = copyFrom.nodeType;
-        switch (type)
+        switch (copyFrom.nodeType)
         {
             case NodeType.ONE_JOINT:
                 newTextNode = new TextOneJoint(Vector2.Zero, String.Empty);
@@ -209,12 +208,12 @@ public class TextGroup : AnimNode
 
     private TextNode LoadNode(ByteArray sr, float version, TBox.ONCallback setONCallback, ContentManager contentMan)
     {
-        int pnodeId = ReadInt(sr);
+        int savedType = ReadInt(sr);
         TextNode newNode = null;
-        // Only id 1 is known; any other id leaves newNode null and the next access throws.
-        switch (pnodeId)
+        // Only ONE_JOINT is known; any other type leaves newNode null and the next access throws.
+        switch (savedType)
         {
-            case 1:
+            case (int)NodeType.ONE_JOINT:
                 newNode = new TextOneJoint(Vector2.Zero, String.Empty);
                 break;
             default:
@@ -270,16 +269,16 @@ public class TextGroup : AnimNode
         // The id counter is saved first so Load restores it before nodes are read, and new names
         // continue past loaded ones.
         AddTextLine(fs, TextNode.nodeIdNum.ToString());
-        int totalPnodes = 0;
+        int nodeCount = 0;
         // Only the top-level Next chain is counted and saved; children of those nodes are written
         // only if their own Save does so.
         AnimNode currentAnim = TextStart;
         while (currentAnim != null)
         {
-            totalPnodes++;
+            nodeCount++;
             currentAnim = currentAnim.Next;
         }
-        AddTextLine(fs, totalPnodes.ToString());
+        AddTextLine(fs, nodeCount.ToString());
 
         if (TextStart != null)
         {
@@ -295,17 +294,17 @@ public class TextGroup : AnimNode
     public void Load(ByteArray sr, float version, TBox.ONCallback setONCallback, ContentManager contentMan)
     {
         TextNode.nodeIdNum = ReadInt(sr);
-        int totalPnodes = ReadInt(sr);
+        int nodeCount = ReadInt(sr);
         // Clears the start before loading so an empty group (count 0) ends with no nodes.
         TextStart = null;
-        if (totalPnodes > 0)
+        if (nodeCount > 0)
         {
             TextStart = LoadNode(sr, version, setONCallback, contentMan);
             // The first loaded node starts selected.
             TextStart.Selected = true;
 
             TextNode prevNode = TextStart;
-            for (int i = 1; i < totalPnodes; i++)
+            for (int i = 1; i < nodeCount; i++)
             {
                 TextNode textNode = LoadNode(sr, version, setONCallback, contentMan);
 
