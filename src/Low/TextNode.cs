@@ -458,8 +458,8 @@ namespace Low
             // Same as tint: this is the combined alpha while bound.
             LowObj.AddTextLineFloat(fs, Alpha.ToString());
 
-            int blendAdd = (int)BlendMode;
-            AddTextLine(fs, blendAdd.ToString());
+            int blendInt = (int)BlendMode;
+            AddTextLine(fs, blendInt.ToString());
 
 
             AddTextLine(fs, mainText);
