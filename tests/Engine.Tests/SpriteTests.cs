@@ -17,7 +17,7 @@ public class DrawScene : Scene
 
     public DrawScene(LowGame game, Vector2 origin) : base(game, "scene")
     {
-        root = Path.Combine(Path.GetTempPath(), "h6_" + Guid.NewGuid());
+        root = Path.Combine(Path.GetTempPath(), "scene_" + Guid.NewGuid());
         Directory.CreateDirectory(Path.Combine(root, FileMan.TextureFolder));
         game.fileMan = new FileMan(game, root, false);
         skel = new Skeleton("skel");
